@@ -1,10 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ' **** VARIABLE DECLARATIONS **** 
-
-    Const NUMPRIMITIVESFORSPRITES = 30
-
     Private Sub LoadGame(ByVal FN As String)
 
         ' Throws FileNotFoundException if the file is absent, before any state has changed.

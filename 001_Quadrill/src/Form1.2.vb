@@ -7,10 +7,10 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' The whole game runs inside this Load handler. It sets up the device and state, then loops
-    ''' until Running is cleared, then releases the resources.
+    ''' The whole game runs inside this Shown handler, raised once the window is on screen. It sets
+    ''' up the device and state, then loops until Running is cleared, then releases the resources.
     ''' </summary>
-    Private Sub FormD_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FormD_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Try
             ' The inner Try handles errors, and the outer Finally closes the form on every path,
             ' including a normal exit from the loop.

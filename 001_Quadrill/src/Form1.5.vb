@@ -7,28 +7,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' MM is the value of SelfLift when SelfColWithLift reports no lift.
-    ''' </summary>
-    Private Const MM As Integer = &HFF
-    Private Const GeneralWall As String = "3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-    Private Const DesBLeftWll As String = "5DFHJKMNdfhjkmnt" + Form1.GeneralWall
-    ''' <summary>
-    ''' Corner sets are built from the opposite Src set plus GeneralWall, so editing a Src set also
-    ''' changes the matching Des corner sets.
-    ''' </summary>
-    Private Const DesBLeftUpCrnWll As String = Form1.SrcBRightWll + Form1.GeneralWall + "5CGILcgilt"
-    Private Const DesBLeftDnCrnWll As String = Form1.SrcBRightWll + Form1.GeneralWall + "5AEILaeilt"
-    Private Const DesBUpWll As String = "5CGIJLMNcgijlmnu" + Form1.GeneralWall
-    Private Const DesBUpLfCrnWll As String = Form1.SrcBDownWll + Form1.GeneralWall + "5DFHKdfhku"
-    Private Const DesBUpRtCrnWll As String = Form1.SrcBDownWll + Form1.GeneralWall + "5BEHKbehku"
-    Private Const DesBRightWll As String = "5BEHIKLMbehiklmr" + Form1.GeneralWall
-    Private Const DesBRightUpCrnWll As String = Form1.SrcBLeftWll + Form1.GeneralWall + "5CGJNcgjnr"
-    Private Const DesBRightDnCrnWll As String = Form1.SrcBLeftWll + Form1.GeneralWall + "5AFGNafgnr"
-    Private Const DesBDownWll As String = "AEFGKLNaefgklns" + Form1.GeneralWall
-    Private Const DesBDownLfCrnWll As String = Form1.SrcBUpWll + Form1.GeneralWall + "DHJMdjhms"
-    Private Const DesBDownRtCrnWll As String = Form1.SrcBUpWll + Form1.GeneralWall + "BHIMbhims"
-
-    ''' <summary>
     ''' Returns True if any tile under the four sprite corners has its code in Mask. Corners are X
     ''' and X + 15 by Y and Y + 15. Each cell's first character is its code.
     ''' </summary>

@@ -4,8 +4,6 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const GeneralWall As String = "3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-
     'Inventory
 
     Private Sub Movement()

@@ -6,16 +6,6 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' 1/√3, so (±1, ±1, 1) times IRThree is a unit normal leaning out toward a cell corner.
-    ''' </summary>
-    Private Const IRThree As Single = 0.57735026F
-
-    ''' <summary>
-    ''' Vertex index where the player quad starts, after five lifts of 6 vertices each.
-    ''' </summary>
-    Private Const NUMPRIMITIVESFORSPRITES As Integer = 30
-
     Private Sub SetMapVertexBufferData(ByVal vxbf As VertexBuffer, ByVal D9 As Device, ByVal MI As Integer)
         ' Assigning to a PositionNormalTextured array only succeeds if the buffer was created with
         ' that vertex type.
@@ -108,7 +98,7 @@ Partial Public Class Form1
                             VertexData(VertexBufferPointer + 9) = VertexData(VertexBufferPointer - 6) : VertexData(VertexBufferPointer + 9).Z = W : VertexData(VertexBufferPointer + 9).Tv = 0 + dTY * 4 * Ts + Q4 : VertexData(VertexBufferPointer + 9).Tu = Q1 + dTX + dTX
                             VertexData(VertexBufferPointer + 10) = VertexData(VertexBufferPointer + 8) : VertexData(VertexBufferPointer + 11) = VertexData(VertexBufferPointer + 7)
                         Else
-                            Q2 = Convert.ToInt32(ch) * dTX * 2 : Q3 = (Convert.ToInt32(ch) \ 64) * dTY * 2
+                            Q2 = (Convert.ToInt32(ch) Mod 64) * dTX * 2 : Q3 = (Convert.ToInt32(ch) \ 64) * dTY * 2
                             VertexData(VertexBufferPointer + 6) = VertexData(VertexBufferPointer - 10) : VertexData(VertexBufferPointer + 6).Tu = Q2 : VertexData(VertexBufferPointer + 6).Tv = dTY * 2 + dTY * 4 * Ts + Q3
                             VertexData(VertexBufferPointer + 7) = VertexData(VertexBufferPointer - 6) : VertexData(VertexBufferPointer + 7).Tu = Q2 + dTX + dTX : VertexData(VertexBufferPointer + 7).Tv = dTY * 2 + dTY * 4 * Ts + Q3
                             VertexData(VertexBufferPointer + 8) = VertexData(VertexBufferPointer - 10) : VertexData(VertexBufferPointer + 8).Z = W : VertexData(VertexBufferPointer + 8).Tv = 0 + dTY * 4 * Ts + Q3 : VertexData(VertexBufferPointer + 8).Tu = Q2

@@ -3,17 +3,6 @@ Imports Microsoft.DirectX.Direct3D
 
 Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
-    Private Const PiHalf As Single = Math.PI / 2.0F
-    Private Const PiThird As Single = Math.PI / 3.0F
-    ''' <summary>
-    ''' 4730 map quads at six vertices and two triangles each give 28380 vertices and 9460
-    ''' triangles.
-    ''' </summary>
-    Private Const NUMVERTICESFORMAP As Integer = 6 * 4730
-    Private Const NUMPRIMITIVESFORMAP As Integer = 2 * 4730
-    Private Const NUMPRIMITIVESFORSPRITES As Integer = 6 * 5
-    Private Const CHARACTERCOUNT As Integer = 5 * 11
-
     Private Sub SetupFonts(ByVal vxbf As Direct3D.VertexBuffer, ByVal D9 As Direct3D.Device)
         Dim a As Array
         Dim X, Y, V, J As Integer
