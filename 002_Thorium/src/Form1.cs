@@ -268,7 +268,10 @@ namespace Thorium
 		}
 		private void FormD_Closing(object sender, System.ComponentModel.CancelEventArgs e)
 		{
-			// Stops the main loop; the device is not touched here.
+			// Stops the main loop; the device is not touched here. While the loop runs, the close
+			// waits for the loop to end and close the form outside DoEvents, where Mono's message
+			// loop sees it.
+			e.Cancel = Running;
 			Running = false; //tell main loop to stop
 		}
 		private void SetPresentParams(PresentParameters PP)

@@ -1,0 +1,21 @@
+Public Class StartTests
+    <Fact>
+    Public Sub StartShowsTheMenuWritesMissingSlotsAndEndsOnEscapeTwice()
+        Game.Prepare()
+        Game.Play(
+            Sub(g)
+                g.WaitFor(Function() g.Text(0) = "        --QUADRILL--", "the main menu")
+                Assert.Equal(Form1.DispModes.MainMenu, g.Mode())
+                Assert.Equal(5, g.Get("CusLines"))
+                Assert.Equal("        * TEST RUN (DO NOT SAVE)", g.Text(2))
+                Assert.Equal("          NEW/RESUME", g.Text(3))
+                Assert.Equal("          CONTROLS", g.Text(4))
+                For i As Integer = 1 To 4
+                    Assert.True(File.Exists(Path.Combine(Game.Folder, "S" & i & ".qls")))
+                Next
+                g.Key(Keys.Escape)
+                Assert.True(CBool(g.Get("Running")))
+                g.Key(Keys.Escape)
+            End Sub)
+    End Sub
+End Class

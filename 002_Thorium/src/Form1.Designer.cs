@@ -1,0 +1,14 @@
+namespace Thorium
+{
+	partial class Form1
+	{
+		private void InitializeComponent()
+		{
+			this.ClientSize = new System.Drawing.Size(800, 600);
+			this.Name = "Form1";
+			this.Text = "Form1";
+			this.Closing += new System.ComponentModel.CancelEventHandler(this.FormD_Closing);
+			this.Shown += new System.EventHandler(this.FormD_Shown);
+		}
+	}
+}
