@@ -18,7 +18,7 @@ Public Class Game
         Form = f
     End Sub
 
-    ''' <summary>Writes the world (every screen on map 0 unless given) and 256 plain maps, then the maps given, and removes the save slots.</summary>
+    ''' <summary>Writes the world (every screen on map 0 unless given), 256 plain maps and then the maps given, and the default keys; removes the save slots.</summary>
     Public Shared Sub Prepare(Optional ByVal World As Integer(,) = Nothing, Optional ByVal Maps As Dictionary(Of Integer, String()) = Nothing)
         Directory.CreateDirectory(Path.Combine(Folder, "files"))
         Dim Lines As New List(Of String)
@@ -33,6 +33,7 @@ Public Class Game
         For i As Integer = 0 To 255
             File.WriteAllLines(Path.Combine(Folder, "files", i & ".txt"), If(Maps IsNot Nothing AndAlso Maps.ContainsKey(i), Maps(i), PlainMap()))
         Next
+        File.WriteAllLines(Path.Combine(Folder, "ctrls.txt"), {"Up", "Down", "Left", "Right", "E", "C", "Z", "R", "Q", "V"})
         For Each f As String In Directory.GetFiles(Folder, "*.qls")
             File.Delete(f)
         Next
@@ -94,20 +95,31 @@ Public Class Game
         Assert.True(Ended, "the game did not end")
     End Sub
 
-    ''' <summary>Runs a step in the loop's thread, between two passes.</summary>
+    ''' <summary>A Form1 that is not shown, with map 0 loaded by its own LoadMap from the rows given.</summary>
+    Public Shared Function Unshown(ByVal Map0() As String) As Game
+        Dim g As New Game(New Form1())
+        Dim FN As String = Path.Combine(Folder, "files", "rules.txt")
+        File.WriteAllLines(FN, Map0)
+        g.Call("LoadMap", FN, 0)
+        Return g
+    End Function
+
+    ''' <summary>Runs a step in the loop's thread, between two passes (at once on a form not shown).</summary>
     Public Sub [Do](ByVal Stepping As Action)
-        Form.Invoke(Stepping)
+        If Form.InvokeRequired Then Form.Invoke(Stepping) Else Stepping()
     End Sub
 
     Public Function [Get](ByVal Name As String) As Object
-        Return Form.Invoke(New Func(Of Object)(Function() Field(Name).GetValue(Form)))
+        Dim Value As Object = Nothing
+        [Do](Sub() Value = Field(Name).GetValue(Form))
+        Return Value
     End Function
 
     Public Sub [Set](ByVal Name As String, ByVal Value As Object)
         Field(Name).SetValue(Form, Value)
     End Sub
 
-    ''' <summary>Calls one of Form1's own methods; use inside Do.</summary>
+    ''' <summary>Calls one of Form1's own methods; on a shown form, use inside Do.</summary>
     Public Function [Call](ByVal Name As String, ByVal ParamArray Args() As Object) As Object
         Return Form.GetType().GetMethod(Name, Members).Invoke(Form, Args)
     End Function
@@ -148,6 +160,45 @@ Public Class Game
 
     Private Sub Raise(ByVal Handler As String, ByVal K As Keys)
         GetType(Control).GetMethod(Handler, Members).Invoke(Form, New Object() {New KeyEventArgs(K)})
+    End Sub
+
+    ''' <summary>Picks TEST RUN from the main menu and pauses before the loop's next pass, so that Steps alone move the game.</summary>
+    Public Sub TestRunPaused()
+        WaitFor(Function() Mode() = Form1.DispModes.MainMenu, "the main menu")
+        [Do](Sub()
+                 Raise("OnKeyDown", Keys.Enter)
+                 Raise("OnKeyUp", Keys.Enter)
+                 Raise("OnKeyDown", Keys.Pause)
+             End Sub)
+    End Sub
+
+    ''' <summary>Takes N of the loop's play steps (Movement, SkiPsn, BeastPsn) at Ticks From, From + 1, ...; stops when play leaves Regular.</summary>
+    Public Sub Steps(ByVal N As Integer, Optional ByVal From As Integer = 0)
+        [Do](Sub()
+                 For i As Integer = 0 To N - 1
+                     If Mode() <> Form1.DispModes.Regular Then Exit For
+                     [Set]("Tick", From + i)
+                     [Call]("Movement")
+                     [Call]("SkiPsn")
+                     [Call]("BeastPsn")
+                 Next
+             End Sub)
+    End Sub
+
+    ''' <summary>Sets GoLeft, GoUp, GoRight or GoDown as a held key does, while the loop is paused.</summary>
+    Public Sub Hold(ByVal Go As String, Optional ByVal Held As Boolean = True)
+        [Do](Sub() [Set](Go, Held))
+    End Sub
+
+    Public Sub Place(ByVal X As Integer, ByVal Y As Integer, Optional ByVal Facing As Integer = 2)
+        [Do](Sub()
+                 [Set]("Self", New Point(X, Y))
+                 [Set]("SDir", Facing)
+             End Sub)
+    End Sub
+
+    Public Sub SetCell(ByVal X As Integer, ByVal Y As Integer, ByVal Code As String)
+        [Do](Sub() CType([Get]("Map"), String(,,))(X, Y, CInt([Get]("MapID"))) = Code)
     End Sub
 
     ''' <summary>Escape twice, the game's own way out.</summary>
