@@ -75,7 +75,11 @@ namespace Thorium.Tests
 						f.Close();
 					}));
 				}
-				catch (Exception ex) { failure = ex; }
+				catch (Exception ex)
+				{
+					failure = ex;
+					f.Invoke(new Action(f.Close));
+				}
 			});
 			closer.Start();
 			Application.Run(f);
