@@ -630,6 +630,8 @@ Partial Public Class Form1
                 Threading.Thread.Sleep(3000)
             End Try
         Finally
+            ' Cleared here too, after an error in the loop, so that FormD_Closing lets this close through.
+            Running = False
             Me.Close()
         End Try
     End Sub

@@ -13,9 +13,12 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Clearing Running on close lets the game loop end before the form is disposed.
+    ''' Clearing Running on close lets the game loop end before the form is disposed. While the loop
+    ''' runs, the close waits for the loop to end and close the form outside DoEvents, where Mono's
+    ''' message loop sees it.
     ''' </summary>
     Private Sub FormD_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+        e.Cancel = Running
         Running = False
     End Sub
 

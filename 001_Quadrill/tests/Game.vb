@@ -95,6 +95,23 @@ Public Class Game
         Assert.True(Ended, "the game did not end")
     End Sub
 
+    ''' <summary>Plays on a thread of its own, so that a game whose Application.Run never returns fails instead of hanging.</summary>
+    Public Shared Sub PlayAlone(ByVal Script As Action(Of Game))
+        Dim Failure As ExceptionDispatchInfo = Nothing
+        Dim Player As New Thread(
+            Sub()
+                Try
+                    Play(Script)
+                Catch ex As Exception
+                    Failure = ExceptionDispatchInfo.Capture(ex)
+                End Try
+            End Sub)
+        Player.IsBackground = True
+        Player.Start()
+        Assert.True(Player.Join(20000), "Application.Run did not return")
+        If Failure IsNot Nothing Then Failure.Throw()
+    End Sub
+
     ''' <summary>A Form1 that is not shown, with map 0 loaded by its own LoadMap from the rows given.</summary>
     Public Shared Function Unshown(ByVal Map0() As String) As Game
         Dim g As New Game(New Form1())

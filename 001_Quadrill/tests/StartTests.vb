@@ -18,4 +18,22 @@ Public Class StartTests
                 g.Key(Keys.Escape)
             End Sub)
     End Sub
+
+    <Fact>
+    Public Sub CloseRequestWhileTheLoopRunsEndsTheGame()
+        Game.Prepare()
+        Game.PlayAlone(Sub(g) g.Do(AddressOf g.Form.Close))
+    End Sub
+
+    <Fact>
+    Public Sub AnErrorInTheLoopShowsItInTheTitleAndEndsTheGame()
+        Game.Prepare()
+        Dim Shown As Form1 = Nothing
+        Game.PlayAlone(
+            Sub(g)
+                Shown = g.Form
+                g.Do(Sub() g.Set("Map", Nothing))
+            End Sub)
+        Assert.StartsWith("Object reference not set", Shown.Text)
+    End Sub
 End Class
