@@ -3,8 +3,9 @@ Partial Public Class Form1
 
     Private Sub LoadGame(ByVal FN As String)
 
-        ' Throws FileNotFoundException if the file is absent, before any state has changed.
-        Dim SR As New IO.StreamReader(FN)
+        ' Throws FileNotFoundException if the file is absent, before any state has changed. The
+        ' file is read whole and closed at once, so a failed parse below leaves it free.
+        Dim SR As New IO.StringReader(IO.File.ReadAllText(FN))
         Dim Temp As String
 
         ' Integer.Parse accepts surrounding whitespace and a sign. It throws FormatException on
@@ -927,7 +928,6 @@ Partial Public Class Form1
         Map(7, 16, 253) = Temp 'BRIDGE
         Temp = SR.ReadLine
         Map(16, 25, 255) = Temp 'SEARCHLIGHT
-        ' Closing releases the file handle, so the same path can be opened again afterwards.
         SR.Close()
 
     End Sub

@@ -11,11 +11,12 @@ Partial Public Class Form1
     ''' throws, as does an unknown name.
     ''' </summary>
     Private Sub LoadControls()
-        Dim RR As IO.StreamReader
+        Dim RR As IO.StringReader
         Dim Xx As String
         Dim X As Integer
 
-        RR = New System.IO.StreamReader(Application.StartupPath & "\ctrls.txt")
+        ' The file is read whole and closed at once, so a failed parse below leaves it free.
+        RR = New System.IO.StringReader(System.IO.File.ReadAllText(Application.StartupPath & "\ctrls.txt"))
         Xx = RR.ReadLine
 
         UpKey = System.Enum.Parse(GetType(Keys), Xx)

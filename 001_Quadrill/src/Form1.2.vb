@@ -299,6 +299,8 @@ Partial Public Class Form1
                                 File.GetLastWriteTime( _
                                     Application.StartupPath & "\S" & (i + 1) & ".qls" _
                                 ).ToString("yyyy MMM dd HH:mm")
+                            Else
+                                CusText(i + 2) = "  FILE " & (i + 1).ToString & " EMPTY"
                             End If
                         Next
 
@@ -617,6 +619,8 @@ Partial Public Class Form1
                 MapVxB.Dispose()
                 SpriTx.Dispose()
                 SpriVxB.Dispose()
+                TextBfr.Dispose()
+                TimerBfr.Dispose()
                 D9.Dispose()
             Catch dX As DirectXException
                 MessageBox.Show("Error initializing DirectX 9.  Chances are that your graphics card does not support this version.")

@@ -48,6 +48,8 @@ Partial Public Class Form1
                 End If
                 ' Rows 0 to 3 map to files S1 to S4, so row 2 loads S3.qls.
                 Filename = Application.StartupPath & "\S" & CStr(ControlCursorloc + 1) & ".qls"
+                ' An empty slot is first written holding a fresh game, as at the start.
+                If Not System.IO.File.Exists(Filename) Then SaveGame(Filename)
                 LoadGame(Filename)
                 ' This runs after LoadGame so it works on the state just loaded.
                 MapApplyProperties()
@@ -55,10 +57,10 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Delete Then
                 ' Row 4 is Back and has no file to delete.
                 If ControlCursorloc >= 4 Then Exit Sub
-                ' The slot is copied to Deleted.qls before SaveGame overwrites it with the current
-                ' state; reversing the two would back up the new contents. Overwrite True keeps
-                ' only the latest backup.
-                System.IO.File.Copy(Application.StartupPath & "\S" & CStr(ControlCursorloc + 1) & ".qls", Application.StartupPath & "\Deleted.qls", True)
+                ' The slot, if it has a file, is copied to Deleted.qls before SaveGame overwrites it
+                ' with the current state; reversing the two would back up the new contents.
+                ' Overwrite True keeps only the latest backup.
+                If System.IO.File.Exists(Application.StartupPath & "\S" & CStr(ControlCursorloc + 1) & ".qls") Then System.IO.File.Copy(Application.StartupPath & "\S" & CStr(ControlCursorloc + 1) & ".qls", Application.StartupPath & "\Deleted.qls", True)
                 SaveGame(Application.StartupPath & "\S" & CStr(ControlCursorloc + 1) & ".qls")
             End If
             Exit Sub

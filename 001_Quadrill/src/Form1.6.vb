@@ -202,7 +202,7 @@ Partial Public Class Form1
                 'Process q & Teleport
                 If TeleportCooldown = 0 Then Teleport(Occupant(0), Self.X \ 20, Self.Y \ 20)
             ElseIf Occupant(0) = " " AndAlso Occupant(1) = " " AndAlso Occupant(2) = " " AndAlso Occupant(3) = " " Then
-                WarpStone()
+                If TeleportCooldown = 0 Then WarpStone()
             ElseIf Occupant(0) = "<" AndAlso Occupant(1) = "<" AndAlso Occupant(2) = "<" AndAlso Occupant(3) = "<" Then
                 If TeleportCooldown = 0 Then TakeTheStairs(False)
             ElseIf Occupant(0) = ">" AndAlso Occupant(1) = ">" AndAlso Occupant(2) = ">" AndAlso Occupant(3) = ">" Then
@@ -479,6 +479,9 @@ Partial Public Class Form1
             Case MM : Dispmode = DispModes.FlagRoll : SecTick = 0
         End Select
         MapApplyProperties()
+        ' As on stairs, the cooldown keeps a stone that leaves the player on it from firing on
+        ' every tick of one crossing.
+        TeleportCooldown = 8
     End Sub
 
     Private Sub TakeTheStairs(ByVal Upstairs As Boolean)

@@ -33,10 +33,13 @@ Partial Public Class Form1
         For w As Integer = 0 To 3
             WindLeft(w) = -400
         Next
+        ' Depth and wind start off, so that only the maps that have them turn them on.
+        HasDepth = False
+        WindsEnabled = False
+        ' A lower layer built for an earlier map is released once a new one replaces it.
+        Dim OldDownVxB As VertexBuffer = DownVxB
 
-        ' A MapID outside 0 to 255 matches no case and keeps the previous AreaName, Ts and depth
-        ' settings. Cases that do not assign HasDepth or WindsEnabled also leave the value from
-        ' the previous map.
+        ' A MapID outside 0 to 255 matches no case and keeps the previous AreaName and Ts.
         Select Case MapID
 
 
@@ -63,8 +66,16 @@ Partial Public Class Form1
             Case 22 To 27
                 AreaName = "Cereal Forest"
                 Ts = 9
-                ' HasDepth is set for map 25, but DepthMark and DownVxB are not rebuilt here.
-                If MapID = 25 Then HasDepth = True Else HasDepth = False
+                ' Map 25 lies over map 24, where its stairs and crevices lead, and shows it below.
+                If MapID = 25 Then
+                    HasDepth = True
+                    DepthMark = 24
+                    DownVxB = New VertexBuffer(GetType(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, _
+                                   D9, Usage.WriteOnly, CustomVertex.PositionNormalTextured.Format, Pool.Managed)
+                    SetMapVertexBufferData(DownVxB, D9, DepthMark)
+                Else
+                    HasDepth = False
+                End If
                 If Not Bbx.Mfn = Application.StartupPath & "\crforest.mid" Then Bbx.PlayMusic(Application.StartupPath & "\crforest.mid")
 
             Case 28 To 37 'Jungilitis \jun2cave rock;jungle
@@ -253,6 +264,7 @@ Partial Public Class Form1
                 HasDepth = False
                 If Not Bbx.Mfn = Application.StartupPath & "\adventure.mid" Then Bbx.PlayMusic(Application.StartupPath & "\adventure.mid")
         End Select
+        If OldDownVxB IsNot Nothing AndAlso OldDownVxB IsNot DownVxB Then OldDownVxB.Dispose()
 
         ' Pads both sides with (50 - length) \ 2 dashes. "Entae City" (10) gets 20 per side, 50 in
         ' all. "Alvadoro City" (13) gets 18 per side, 49 in all, because integer division drops

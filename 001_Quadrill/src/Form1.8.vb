@@ -24,6 +24,8 @@ Partial Public Class Form1
         ' walls × 6, plus 40×29 lower walls × 6, which is 14400 + 7020 + 6960 = 28380 vertices.
         ' The buffer must hold that many.
         For Y = 0 To MY
+            ' Transp is set from a right-hand neighbour, so it starts clear on each row.
+            Transp = False
             For X = 0 To MX
                 ch = Map(X, Y, MI).Chars(0)
                 ' The tile column is the char code Mod 64 and the row is code \ 64, each tile

@@ -233,7 +233,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
-            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 2)
+            ' Two triangles for each of a line's CHARACTERCOUNT glyphs.
+            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 1)
         End If
 
         D9.RenderState.ZBufferEnable = True

@@ -83,6 +83,30 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub LoadScreenShowsAMissingSlotAsEmptyAndDeleteOrEnterWritesItAfresh()
+        Game.Prepare()
+        Game.Play(
+            Sub(g)
+                g.WaitFor(Function() File.Exists(Slot(4)))
+                File.Delete(Slot(3))
+                File.Delete(Slot(4))
+                g.Key(Keys.Down)
+                g.Key(Keys.Enter)
+                g.WaitFor(Function() g.Text(5) = "  FILE 4 EMPTY", "the empty slots listed")
+                Assert.Equal("  FILE 3 EMPTY", g.Text(4))
+                g.Key(Keys.Down) : g.Key(Keys.Down)
+                g.Key(Keys.Delete)
+                Assert.True(File.Exists(Slot(3)))
+                Assert.False(File.Exists(Path.Combine(Game.Folder, "Deleted.qls")))
+                g.Key(Keys.Down)
+                g.Key(Keys.Enter)
+                Assert.Equal(Form1.DispModes.Regular, g.Mode())
+                Assert.Equal(New Point(80, 420), g.Self())
+                g.Quit()
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ControlsSwitchSchemeRebindAndAreReadBackAtTheNextStart()
         Game.Prepare()
         Game.Play(

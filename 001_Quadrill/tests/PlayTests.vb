@@ -41,7 +41,7 @@ Public Class PlayTests
 
     <Fact>
     Public Sub LeavingAtTheEdgeScrollsToTheNextMapAndAppliesItsProperties()
-        Game.Prepare(World(1, 2, 185), Maps(0, Game.MapWith(39, 21, "0"), 185, Game.MapWith(5, 3, "&", 12, 7, "&")))
+        Game.Prepare(World(1, 2, 185, 2, 2, 128), Maps(0, Game.MapWith(39, 21, "0"), 185, Game.MapWith(5, 3, "&", 12, 7, "&")))
         Game.Play(
             Sub(g)
                 g.TestRunPaused()
@@ -59,6 +59,12 @@ Public Class PlayTests
                 Assert.Equal(186, g.Get("DepthMark"))
                 Assert.True(CBool(g.Get("WindsEnabled")))
                 Assert.Equal({100, 240, -400, -400}, CType(g.Get("WindLeft"), Integer()))
+                ' A map of a region with no depth or wind keeps none from the map before.
+                g.Do(Sub()
+                         g.Set("SGV", New Point(2, 2))
+                         g.Call("MapApplyProperties")
+                     End Sub)
+                Assert.Equal({False, False}, {g.Get("HasDepth"), g.Get("WindsEnabled")})
                 g.Quit()
             End Sub)
     End Sub
@@ -122,8 +128,8 @@ Public Class PlayTests
 
     <Fact>
     Public Sub TeleporterWarpStoneAndStairsMoveThePlayer()
-        Game.Prepare(World(0, 2, 8, 2, 3, 25, 3, 3, 26),
-                     Maps(8, Game.MapWith(10, 10, " ", 2, 2, "o", 30, 20, "o"), 25, Game.MapWith(10, 10, "<")))
+        Game.Prepare(World(0, 2, 8, 2, 3, 25, 3, 3, 26, 4, 4, 72),
+                     Maps(8, Game.MapWith(10, 10, " ", 2, 2, "o", 30, 20, "o"), 25, Game.MapWith(10, 10, "<"), 72, Game.MapWith(5, 10, " ")))
         Game.Play(
             Sub(g)
                 g.TestRunPaused()
@@ -137,12 +143,26 @@ Public Class PlayTests
                 g.Steps(1)
                 Assert.Equal(New Point(2, 3), g.Get("SGV"))
                 Assert.Equal(25, g.Get("MapID"))
+                Assert.Equal(24, g.Get("DepthMark"))
+                Assert.Equal(7, g.Get("TeleportCooldown"))
                 Assert.Equal(New Point(200, 200), g.Get("SavePointSelf"))
                 Assert.Equal(New Point(0, 2), g.Get("SavePointSGV"))
+                g.Do(Sub() g.Set("TeleportCooldown", 0))
                 g.Place(196, 200)
                 g.Steps(1)
                 Assert.Equal(26, g.Get("MapID"))
                 Assert.Equal(7, g.Get("TeleportCooldown"))
+                ' Map 72's stone trades one car model for one pass a crossing, though the player
+                ' stands on it for two ticks.
+                g.Do(Sub()
+                         g.Set("SGV", New Point(4, 4))
+                         g.Call("MapApplyProperties")
+                         g.Set("CarModels", 3)
+                         g.Set("TeleportCooldown", 0)
+                     End Sub)
+                g.Place(96, 200)
+                g.Steps(4)
+                Assert.Equal({2, 1}, {g.Get("CarModels"), g.Get("Passes")})
                 g.Quit()
             End Sub)
     End Sub
@@ -311,7 +331,11 @@ Public Class PlayTests
             Sub(g)
                 g.TestRunPaused()
                 For Each Flags As Integer In {1, 4095}
-                    g.Do(Sub() g.Set("SFlagFlags", Flags))
+                    g.Do(Sub()
+                             g.Set("SFlagFlags", Flags)
+                             ' A new approach to the stone, not the same crossing as the roll before.
+                             g.Set("TeleportCooldown", 0)
+                         End Sub)
                     g.SetCell(5, 6, "0")
                     g.SetCell(7, 6, "0")
                     g.Place(196, 200)

@@ -44,6 +44,17 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub RaisedGroundEndingARowDoesNotLiftABridgeStartingTheNext()
+        Dim g As Game = Game.Unshown(Game.MapWith(39, 5, "3", 0, 6, "4"))
+        Dim Buffer As New Microsoft.DirectX.Direct3D.VertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), 28380, Nothing,
+                                                                  Microsoft.DirectX.Direct3D.Usage.WriteOnly, Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured.Format, Microsoft.DirectX.Direct3D.Pool.Managed)
+        g.Call("SetMapVertexBufferData", Buffer, Nothing, 0)
+        Dim Mesh() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured = Buffer.Lock(0, 0)
+        ' A row holds 39 tiles of 24 vertices and a last one of 18; the "4" tile is at height 1.
+        Assert.Equal({1.0F, 1.0F, 1.0F}, {Mesh(6 * 954).Z, Mesh(6 * 954 + 1).Z, Mesh(6 * 954 + 3).Z})
+    End Sub
+
+    <Fact>
     Public Sub LoadMapKeepsSignAndPickupTextUpToTheAtSign()
         Dim g As Game = Game.Unshown(Game.MapWith(1, 0, "?Hi there", 2, 0, "!Red Key", 3, 0, "x"))
         Assert.Equal({"1", "?Hi there", "!Red Key", "x", "1"}, {g.Cell(0, 0, 0), g.Cell(1, 0, 0), g.Cell(2, 0, 0), g.Cell(3, 0, 0), g.Cell(39, 0, 0)})
