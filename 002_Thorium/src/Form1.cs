@@ -27,6 +27,8 @@ namespace Thorium
 				withBlock[2] = -400;
 				withBlock[3] = -400;
 			}
+			// A lower layer built for an earlier map is released once a new one replaces it.
+			VertexBuffer OldDownVxB = DownVxB;
 			switch (MapID)
 			{
 				// Branches that do not assign HasDepth, WindsEnabled or DepthMark leave the values
@@ -54,7 +56,13 @@ namespace Thorium
 					AreaName = "Cereal Forest";
 					Ts = 9;
 					if (MapID == 25)
+					{
 						HasDepth = true;
+						// Map 25 lies over map 24.
+						DepthMark = 24;
+						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						SetMapVertexBufferData(DownVxB, D9, DepthMark);
+					}
 					else
 						HasDepth = false;
 					break;
@@ -246,6 +254,8 @@ namespace Thorium
 					HasDepth = false;
 					break;
 			}
+			if (OldDownVxB != null && OldDownVxB != DownVxB)
+				OldDownVxB.Dispose();
 			// Scans the whole grid row by row. Each '&' tile records its X position (I * 20, the
 			// tile width) in the next wind slot, so wind order follows scan order.
 			J = 0;
@@ -306,8 +316,7 @@ namespace Thorium
 			float LV;
 			float SavedK = 0;
 			// Holds whether the last right-hand neighbour examined was dirt/sand. It is only
-			// updated while X < MX, so its value carries from the end of one row into the first
-			// tile of the next.
+			// updated while X < MX, so it is cleared at the start of each row.
 			bool SpaceBridge = false;
 			// The locked array is written directly and must be unlocked before the device draws
 			// from this buffer.
@@ -318,6 +327,7 @@ namespace Thorium
 			do
 			{
 				X = 0;
+				SpaceBridge = false;
 				do
 				{
 					Code = Map[X, Y, MI][0];

@@ -93,8 +93,8 @@ namespace Thorium.Tests
 		public void MapPropertiesGiveRegionTexturesDepthLayerAndWinds()
 		{
 			string world = Path.Combine(Folder, "globedat.txt");
-			Form1 f = Loaded(19, MapWith(), 21, MapWith(1, 1, 'A'), 184, MapWith(5, 3, '&', 12, 7, '&'));
-			File.WriteAllLines(world, Enumerable.Range(0, 17).Select(y => string.Join(" ", Enumerable.Range(0, 17).Select(x => y == 2 && x == 0 ? "19" : y == 2 && x == 1 ? "184" : "0"))));
+			Form1 f = Loaded(19, MapWith(), 21, MapWith(1, 1, 'A'), 184, MapWith(5, 3, '&', 12, 7, '&'), 24, MapWith(1, 1, 'B'), 25, MapWith());
+			File.WriteAllLines(world, Enumerable.Range(0, 17).Select(y => string.Join(" ", Enumerable.Range(0, 17).Select(x => y == 2 && x == 0 ? "19" : y == 2 && x == 1 ? "184" : y == 2 && x == 2 ? "25" : "0"))));
 			Call(f, "LoadWorld", world);
 
 			Set(f, "SGV", new System.Drawing.Point(0, 2));
@@ -114,12 +114,20 @@ namespace Thorium.Tests
 			Assert.True((bool) Get(f, "WindsEnabled"));
 			Assert.False((bool) Get(f, "HasDepth"));
 			Assert.Equal(new[] { 100, 240, -400, -400 }, (int[]) Get(f, "WindLeft"));
+
+			// Map 25 shows map 24 as its lower layer.
+			Set(f, "SGV", new System.Drawing.Point(2, 2));
+			Call(f, "MapApplyProperties");
+			Assert.True((bool) Get(f, "HasDepth"));
+			Assert.Equal(24, Get(f, "DepthMark"));
+			down = (Vertex[]) ((VertexBuffer) Get(f, "DownVxB")).Lock(0, LockFlags.None);
+			Assert.Equal((66 % 64) * 2f / 128, down[TileStart(1, 1)].Tu, 5);
 		}
 
 		[Fact]
 		public void TerrainMeshHasTileHeightsWallsRaisedEdgesAndUnitNormals()
 		{
-			Form1 f = Loaded(0, MapWith(2, 1, '1', 5, 1, '3', 8, 1, '2'));
+			Form1 f = Loaded(0, MapWith(2, 1, '1', 5, 1, '3', 8, 1, '2', 39, 5, '3', 0, 6, '4'));
 			Vertex[] m = Mesh(f, 0);
 
 			int wall = TileStart(2, 1);
@@ -134,6 +142,8 @@ namespace Thorium.Tests
 			// A "3" tile's top corners stand 2 higher and its centre 1; its bottom edge stays level.
 			int raised = TileStart(5, 1);
 			Assert.Equal(new[] { 2f, 1f, 0f, 2f, 0f }, new[] { m[raised].Z, m[raised + 1].Z, m[raised + 2].Z, m[raised + 3].Z, m[raised + 6].Z });
+			// A "3" ending a row does not lift the "4" tile (height 1) that starts the next.
+			Assert.Equal(new[] { 1f, 1f, 1f }, new[] { m[TileStart(0, 6)].Z, m[TileStart(0, 6) + 1].Z, m[TileStart(0, 6) + 3].Z });
 
 			Assert.Equal(0f, m[TileStart(3, 3)].Normal.X, 5);
 			Assert.Equal(1f, m[TileStart(3, 3)].Normal.Z, 5);
