@@ -218,10 +218,10 @@ Public Class Game
         [Do](Sub() CType([Get]("Map"), String(,,))(X, Y, CInt([Get]("MapID"))) = Code)
     End Sub
 
-    ''' <summary>Escape twice, the game's own way out.</summary>
+    ''' <summary>Escape twice, the game's own way out; the second press ends the game as it goes down, and the form may be gone before it would come up.</summary>
     Public Sub Quit()
         Key(Keys.Escape)
-        Key(Keys.Escape)
+        Down(Keys.Escape)
     End Sub
 
     ''' <summary>Waits, up to five seconds of loop passes, for a condition read between passes.</summary>

@@ -15,7 +15,7 @@ Public Class StartTests
                 Next
                 g.Key(Keys.Escape)
                 Assert.True(CBool(g.Get("Running")))
-                g.Key(Keys.Escape)
+                g.Down(Keys.Escape)
             End Sub)
     End Sub
 
