@@ -182,9 +182,9 @@ Partial Public Class Form1
                         End If
                         If Not Paused Then
                             Movement()
-                            ' Gates swap once every NUMPRIMITIVESFORSPRITES loop passes, so their
-                            ' rate depends on the loop speed.
-                            If Tick Mod NUMPRIMITIVESFORSPRITES = 0 Then
+                            ' Gates swap once every 30 loop passes, so their rate depends on the
+                            ' loop speed.
+                            If Tick Mod 30 = 0 Then
                                 SwapGates("X"c, "Y"c)
                             End If
                             SkiPsn()
@@ -512,7 +512,7 @@ Partial Public Class Form1
                             TextTimer = 100
                             SetupFonts(TextBfr, D9)
                         ElseIf SecTick = 750 Then
-                            If SFlagFlags And TOGGLEXYRATE Then
+                            If SFlagFlags And 128 Then
                                 Map(26, 6, MM) = "'"
                             End If
                             For j As Integer = 0 To 8
@@ -539,7 +539,7 @@ Partial Public Class Form1
                             SetupFonts(TextBfr, D9)
                         ElseIf SecTick = 950 Then
                             If SFlagFlags And 512 Then
-                                Map(NUMPRIMITIVESFORSPRITES, 6, MM) = "'"
+                                Map(30, 6, MM) = "'"
                             End If
                             For j As Integer = 0 To 8
                                 StarSplash(j) = New PointF(600, 120)

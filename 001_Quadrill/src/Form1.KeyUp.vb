@@ -15,7 +15,7 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Up Then
                 Cursorloc -= 1
                 If Cursorloc < 0 Then Cursorloc = 0
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = MX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If Cursorloc = 0 Then
                     Dispmode = DispModes.Regular
                     Tick = 0
@@ -41,7 +41,7 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Up Then
                 ControlCursorloc -= 1
                 If ControlCursorloc < 0 Then ControlCursorloc = 0
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = MX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If ControlCursorloc = 4 Then
                     Dispmode = DispModes.MainMenu
                     Exit Sub
@@ -104,12 +104,12 @@ Partial Public Class Form1
                 ElseIf ControlCursorloc > 0 Then
                     ModifyKey = True
                 Else
-                    ' The scheme is judged by UpKey alone. W switches all four keys to the arrow
-                    ' set with MX for right, and any other UpKey switches to WASD.
+                    ' The scheme is judged by UpKey alone. W switches all four keys to the arrows,
+                    ' and any other UpKey switches to WASD.
                     If UpKey = Keys.W Then
                         UpKey = Keys.Up
                         LeftKey = Keys.Left
-                        RightKey = MX
+                        RightKey = Keys.Right
                         DownKey = Keys.Down
                     Else
                         UpKey = Keys.W

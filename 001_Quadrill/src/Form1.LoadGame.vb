@@ -555,8 +555,6 @@ Partial Public Class Form1
         Temp = SR.ReadLine
         Map(9, 14, 125) = Temp 'BLUESPHERE
         Temp = SR.ReadLine
-        ' The third index of this cell is 128, the same number as TOGGLEXYRATE. The two are not
-        ' linked by any code here.
         Map(34, 15, 128) = Temp 'TOGGLEXY
         Temp = SR.ReadLine
         Map(10, 13, 129) = Temp 'TREASURE

@@ -305,7 +305,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         D9.SetTexture(0, SpriTx)
         ' The offset is in bytes and skips the first 30 vertices, so the two primitives are taken
         ' from vertex 30 onward.
-        D9.SetStreamSource(0, SpriVxB, NUMPRIMITIVESFORSPRITES * CustomVertex.PositionNormalTextured.StrideSize)
+        D9.SetStreamSource(0, SpriVxB, 30 * CustomVertex.PositionNormalTextured.StrideSize)
         D9.DrawPrimitives(PrT, 0, 2)
 
         D9.EndScene()

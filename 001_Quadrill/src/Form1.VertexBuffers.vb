@@ -163,13 +163,13 @@ Partial Public Class Form1
         Next z
         ' The player quad is 16×16. SDir picks the texture column, so it must stay within 0..15 to
         ' remain inside the texture.
-        VertexData(NUMPRIMITIVESFORSPRITES) = New CustomVertex.PositionNormalTextured(Self.X, Self.Y, 1 + SHigh, 0, 0, 1, SDir / 16, 0)
-        VertexData(NUMPRIMITIVESFORSPRITES + 1) = New CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16, 0)
-        VertexData(NUMPRIMITIVESFORSPRITES + 2) = New CustomVertex.PositionNormalTextured(Self.X, Self.Y + 16, 1 + SHigh, 0, 0, 1, SDir / 16, 1 / 8)
-        VertexData(NUMPRIMITIVESFORSPRITES + 3) = New CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y + 16, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16, 1 / 8)
-        VertexData(NUMPRIMITIVESFORSPRITES + 4) = VertexData(NUMPRIMITIVESFORSPRITES + 2)
-        VertexData(NUMPRIMITIVESFORSPRITES + 5) = VertexData(NUMPRIMITIVESFORSPRITES + 1)
-        VertexBufferPointer = NUMPRIMITIVESFORSPRITES + 6
+        VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(Self.X, Self.Y, 1 + SHigh, 0, 0, 1, SDir / 16, 0)
+        VertexData(VertexBufferPointer + 1) = New CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16, 0)
+        VertexData(VertexBufferPointer + 2) = New CustomVertex.PositionNormalTextured(Self.X, Self.Y + 16, 1 + SHigh, 0, 0, 1, SDir / 16, 1 / 8)
+        VertexData(VertexBufferPointer + 3) = New CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y + 16, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16, 1 / 8)
+        VertexData(VertexBufferPointer + 4) = VertexData(VertexBufferPointer + 2)
+        VertexData(VertexBufferPointer + 5) = VertexData(VertexBufferPointer + 1)
+        VertexBufferPointer += 6
 
         For z As Integer = 0 To 4
             ' BeastSet picks a texture row of height 1/8, so it must be 0..7. All creatures share
