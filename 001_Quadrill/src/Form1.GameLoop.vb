@@ -10,7 +10,7 @@ Partial Public Class Form1
     ''' The whole game runs inside this Shown handler, raised once the window is on screen. It sets
     ''' up the device and state, then loops until Running is cleared, then releases the resources.
     ''' </summary>
-    Private Sub FormD_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+    Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Try
             ' The inner Try handles errors, and the outer Finally closes the form on every path,
             ' including a normal exit from the loop.
@@ -634,7 +634,7 @@ Partial Public Class Form1
                 Threading.Thread.Sleep(3000)
             End Try
         Finally
-            ' Cleared here too, after an error in the loop, so that FormD_Closing lets this close through.
+            ' Cleared here too, after an error in the loop, so that Form1_Closing lets this close through.
             Running = False
             Me.Close()
         End Try

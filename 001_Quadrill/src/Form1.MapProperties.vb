@@ -17,7 +17,7 @@ Partial Public Class Form1
     ''' runs, the close waits for the loop to end and close the form outside DoEvents, where Mono's
     ''' message loop sees it.
     ''' </summary>
-    Private Sub FormD_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         e.Cancel = Running
         Running = False
     End Sub
