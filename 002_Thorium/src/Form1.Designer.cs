@@ -7,8 +7,8 @@ namespace Thorium
 			this.ClientSize = new System.Drawing.Size(800, 600);
 			this.Name = "Form1";
 			this.Text = "Form1";
-			this.Closing += new System.ComponentModel.CancelEventHandler(this.FormD_Closing);
-			this.Shown += new System.EventHandler(this.FormD_Shown);
+			this.Closing += new System.ComponentModel.CancelEventHandler(this.Form1_Closing);
+			this.Shown += new System.EventHandler(this.Form1_Shown);
 		}
 	}
 }

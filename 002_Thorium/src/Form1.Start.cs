@@ -53,7 +53,7 @@ namespace Thorium
 		/// applies the start screen's properties and builds its terrain, then draws it until Running
 		/// is cleared.
 		/// </summary>
-		private void FormD_Shown(object sender, EventArgs e)
+		private void Form1_Shown(object sender, EventArgs e)
 		{
 			try
 			{

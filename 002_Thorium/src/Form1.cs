@@ -276,7 +276,7 @@ namespace Thorium
 			}
 			while (J <= MY);
 		}
-		private void FormD_Closing(object sender, System.ComponentModel.CancelEventArgs e)
+		private void Form1_Closing(object sender, System.ComponentModel.CancelEventArgs e)
 		{
 			// Stops the main loop; the device is not touched here. While the loop runs, the close
 			// waits for the loop to end and close the form outside DoEvents, where Mono's message
