@@ -158,7 +158,7 @@ Partial Public Class Form1
 
         ' Every slot is parked at -3200, far off the map, so a lift the current room does not
         ' place can never be touched. Rooms with no case have no lifts.
-        For Cx = 0 To 4
+        For Cx = 0 To LIFTSMAX
             Skilift(Cx).X = -3200
             Skilift(Cx).Y = -3200
             SkiHigh(Cx) = 0
@@ -330,7 +330,7 @@ Partial Public Class Form1
     Private Sub BeastPsn()
 
         Dim Cx As Byte
-        For Cx = 0 To 4
+        For Cx = 0 To BEASTSMAX
             Beasts(Cx).X = -3200
             Beasts(Cx).Y = -3200
         Next
@@ -548,11 +548,11 @@ Partial Public Class Form1
         ' Hazard boxes are 20 by 20 and the player's is 16 by 16. The tests are strict, so edges
         ' that only touch do not kill. Every overlapping hazard sets the same state, so their
         ' order does not matter.
-        For Cx = 0 To 4
-            If Beasts(Cx).X + 20 > Self.X Then
-                If Self.X + 16 > Beasts(Cx).X Then
-                    If Beasts(Cx).Y + 20 > Self.Y Then
-                        If Self.Y + 16 > Beasts(Cx).Y Then
+        For Cx = 0 To BEASTSMAX
+            If Beasts(Cx).X + BEASTSIZE > Self.X Then
+                If Self.X + SELFSIZE > Beasts(Cx).X Then
+                    If Beasts(Cx).Y + BEASTSIZE > Self.Y Then
+                        If Self.Y + SELFSIZE > Beasts(Cx).Y Then
                             Dispmode = DispModes.Death
                             SecTick = 0
                         End If

@@ -422,7 +422,7 @@ Partial Public Class Form1
                             If SFlagFlags And 1 Then
                                 Map(5, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(100, 120)
                                 ' Each star gets a unit-length direction of Tick + j radians, so
                                 ' the nine directions in a burst differ by one radian each.
@@ -437,7 +437,7 @@ Partial Public Class Form1
                             If SFlagFlags And 2 Then
                                 Map(7, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(140, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -450,7 +450,7 @@ Partial Public Class Form1
                             If SFlagFlags And 4 Then
                                 Map(9, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(180, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -463,7 +463,7 @@ Partial Public Class Form1
                             If SFlagFlags And 8 Then
                                 Map(11, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(220, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -476,7 +476,7 @@ Partial Public Class Form1
                             If SFlagFlags And 16 Then
                                 Map(13, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(260, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -489,7 +489,7 @@ Partial Public Class Form1
                             If SFlagFlags And 32 Then
                                 Map(15, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(300, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -502,7 +502,7 @@ Partial Public Class Form1
                             If SFlagFlags And 64 Then
                                 Map(24, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(480, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -515,7 +515,7 @@ Partial Public Class Form1
                             If SFlagFlags And 128 Then
                                 Map(26, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(520, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -528,7 +528,7 @@ Partial Public Class Form1
                             If SFlagFlags And 256 Then
                                 Map(28, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(560, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -541,7 +541,7 @@ Partial Public Class Form1
                             If SFlagFlags And 512 Then
                                 Map(30, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(600, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -554,7 +554,7 @@ Partial Public Class Form1
                             If SFlagFlags And 1024 Then
                                 Map(32, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(640, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -567,7 +567,7 @@ Partial Public Class Form1
                             If SFlagFlags And 2048 Then
                                 Map(34, 6, MM) = "'"
                             End If
-                            For j As Integer = 0 To 8
+                            For j As Integer = 0 To STARSMAX
                                 StarSplash(j) = New PointF(680, 120)
                                 StarVelocity(j) = New PointF(Cos(Tick + j), Sin(Tick + j))
                             Next
@@ -584,7 +584,7 @@ Partial Public Class Form1
                             Dispmode = DispModes.Regular
                             ShowStars = False
                         End If
-                        For j As Integer = 0 To 8
+                        For j As Integer = 0 To STARSMAX
                             ' Stars move 8 pixels per frame along their direction and are never
                             ' stopped here. They stay in flight until ShowStars is cleared.
                             StarSplash(j).X += 8 * StarVelocity(j).X

@@ -30,7 +30,7 @@ Partial Public Class Form1
         MapID = WorldMapIndex(SGV.X, SGV.Y)
 
         ' Clears four wind slots first, so any slot not filled by the tile scan below keeps -400.
-        For w As Integer = 0 To 3
+        For w As Integer = 0 To WINDSMAX
             WindLeft(w) = -400
         Next
         ' Depth and wind start off, so that only the maps that have them turn them on.

@@ -84,7 +84,7 @@ Partial Public Class Form1
             ' with WindLeft(i) = 100 the player is pushed down for X from 85 to 119.
             If WindsEnabled Then
                 Dim i As Integer = 0
-                Do While i <= 3
+                Do While i <= WINDSMAX
                     If Self.X + 16 > WindLeft(i) AndAlso Self.X < WindLeft(i) + 20 Then
                         KeyPressHandling(False, False, False, True, False)
                         MvSCW = True : Exit Do  'WINDS: Force: Down
@@ -102,7 +102,7 @@ Partial Public Class Form1
             ' A z tile turns the player right once, then locks movement straight ahead for the
             ' next four checks before it can turn again.
             If TurnCooldown <= 0 Then
-                KeyPressHandling(SDir = 3, SDir = 0, SDir = 1, SDir = 2, True) : TurnCooldown = 4  'TCCW: Force and Turn: Look Right
+                KeyPressHandling(SDir = 3, SDir = 0, SDir = 1, SDir = 2, True) : TurnCooldown = TURNCOOLDOWNMAX  'TCCW: Force and Turn: Look Right
             Else
                 KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False) : TurnCooldown -= 1 ': TCCW: Lock: Look Ahead
             End If
@@ -337,7 +337,7 @@ Partial Public Class Form1
                     ' them. The first match in row-major order wins. If no other tile carries the
                     ' character, nothing moves and no cooldown starts.
                     x = MX : y = MY  'Loop exit
-                    TeleportCooldown = 8
+                    TeleportCooldown = TELEPORTCOOLDOWNMAX
                 End If
             Next x
         Next y
@@ -481,7 +481,7 @@ Partial Public Class Form1
         MapApplyProperties()
         ' As on stairs, the cooldown keeps a stone that leaves the player on it from firing on
         ' every tick of one crossing.
-        TeleportCooldown = 8
+        TeleportCooldown = TELEPORTCOOLDOWNMAX
     End Sub
 
     Private Sub TakeTheStairs(ByVal Upstairs As Boolean)
@@ -539,7 +539,7 @@ Partial Public Class Form1
         MapApplyProperties()
         ' An eight-tick cooldown keeps stairs and teleporters from firing again straight after
         ' arrival.
-        TeleportCooldown = 8
+        TeleportCooldown = TELEPORTCOOLDOWNMAX
     End Sub
 
 End Class

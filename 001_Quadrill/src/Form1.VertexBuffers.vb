@@ -151,7 +151,7 @@ Partial Public Class Form1
         ' Sprite layout is five lifts at 0–29, the player at 30–35 and five creatures at 36–65.
         ' Four wind quads and nine star quads follow when enabled, giving 66, 90, 120 or 144
         ' vertices. Slots not written in this pass keep earlier contents.
-        For z = 0 To 4
+        For z = 0 To LIFTSMAX
             ' Lift sprites are 20×20 and sample u 0..1/16, v 0.375..0.5.
             VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(Skilift(z).X, Skilift(z).Y, 1 + SkiHigh(z), 0, 0, 1, 0, 0.375)
             VertexData(VertexBufferPointer + 1) = New CustomVertex.PositionNormalTextured(Skilift(z).X + 20, Skilift(z).Y, 1 + SkiHigh(z), 0, 0, 1, 1 / 16, 0.375)
@@ -171,7 +171,7 @@ Partial Public Class Form1
         VertexData(VertexBufferPointer + 5) = VertexData(VertexBufferPointer + 1)
         VertexBufferPointer += 6
 
-        For z As Integer = 0 To 4
+        For z As Integer = 0 To BEASTSMAX
             ' BeastSet picks a texture row of height 1/8, so it must be 0..7. All creatures share
             ' the same row.
             VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(Beasts(z).X, Beasts(z).Y, 1 + BeastHigh(z), 0, 0, 1, 3 / 4, 1 / 8 * BeastSet)
@@ -184,7 +184,7 @@ Partial Public Class Form1
         Next z
 
         If WindsEnabled Then
-            For z As Integer = 0 To 3
+            For z As Integer = 0 To WINDSMAX
                 ' With k = Tick Mod 15, the quad spans y from 20k to 40k. For Tick = 17 (k = 2) it
                 ' covers 40 to 80, and at k = 0 it collapses to a line.
                 VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(WindLeft(z), 20 * (Tick Mod 15), 20, 0, 0, 1, 0, 1 / 2)
@@ -198,7 +198,7 @@ Partial Public Class Form1
         End If
 
         If ShowStars Then
-            For z = 0 To 8
+            For z = 0 To STARSMAX
                 ' Each star is a square with half-diagonal 14, centred 14 in from StarSplash, with
                 ' its corners rotated by SAng radians.
                 VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(StarSplash(z).X + 14 + 14 * Cos(SAng(z)), StarSplash(z).Y + 14 - 14 * Sin(SAng(z)), 40, 0, 0, 1, 1 / 16, 1 / 2)

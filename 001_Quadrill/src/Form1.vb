@@ -307,9 +307,9 @@ Partial Public Class Form1
     Dim CameraKey As Keys
     Dim ModifyKey As Boolean
 
-    Dim OnRed(0 To GX * 16 - 1) As Byte
-    Dim OnGreen(0 To GX * 16 - 1) As Byte
-    Dim OnBlue(0 To GX * 16 - 1) As Byte
+    Dim OnRed(0 To MM) As Byte
+    Dim OnGreen(0 To MM) As Byte
+    Dim OnBlue(0 To MM) As Byte
 
 #End Region
 
