@@ -1,8 +1,3 @@
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports System.Runtime.InteropServices
-Imports Microsoft.DirectX.AudioVideoPlayback
-
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
@@ -171,11 +166,11 @@ Partial Public Class Form1
         Dim XCollMask As String
 
         If HasRaft Then
-            XCollMask = Form1.GeneralWall
+            XCollMask = GeneralWall
         Else
             ' Without a raft, "2" and "vwxy" also block in every direction. With one, only
             ' GeneralWall does.
-            XCollMask = Form1.GeneralWall + "2vwxy"
+            XCollMask = GeneralWall + "2vwxy"
         End If
 
         'This is to make sure that left has higher priority in case moving diagonally
@@ -209,7 +204,7 @@ Partial Public Class Form1
                 Self.Offset(4, 0)
             ElseIf Self.X = 4 Then
 
-                Dispmode = Form1.DispModes.Scroll
+                Dispmode = DispModes.Scroll
                 SecTick = 0
                 ScrollDir = 0
             Else
@@ -285,7 +280,7 @@ Partial Public Class Form1
                 Self.Offset(-4, 0)
             ElseIf Self.X = 780 Then
 
-                Dispmode = Form1.DispModes.Scroll
+                Dispmode = DispModes.Scroll
                 SecTick = 0
                 ScrollDir = 2
             Else
@@ -358,7 +353,7 @@ Partial Public Class Form1
                 Self.Offset(0, 4)
             ElseIf Self.Y = 4 Then
 
-                Dispmode = Form1.DispModes.Scroll
+                Dispmode = DispModes.Scroll
                 SecTick = 0
                 ScrollDir = 1
             Else
@@ -421,7 +416,7 @@ Partial Public Class Form1
                 Self.Offset(0, -4)
             ElseIf Self.Y = 580 Then
 
-                Dispmode = Form1.DispModes.Scroll
+                Dispmode = DispModes.Scroll
                 SecTick = 0
                 ScrollDir = 3
             Else

@@ -13,7 +13,6 @@ Partial Public Class Form1
     Private Sub LoadControls()
         Dim RR As IO.StringReader
         Dim Xx As String
-        Dim X As Integer
 
         ' The file is read whole and closed at once, so a failed parse below leaves it free.
         RR = New System.IO.StringReader(System.IO.File.ReadAllText(Application.StartupPath & "\ctrls.txt"))
@@ -55,7 +54,6 @@ Partial Public Class Form1
 
     Private Sub SaveControls()
         Dim RR As IO.StreamWriter
-        Dim X As Integer
 
         ' The file is overwritten, not appended to. Keys.ToString writes names, or comma lists for
         ' combined keys, and Enum.Parse reads those back.

@@ -1,13 +1,5 @@
-Imports Microsoft.VisualBasic.DateAndTime
-Imports System.Drawing.Point
-Imports System.Math
-Imports System
-Imports System.Object
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports System.Array
-Imports System.String
-Imports System.Convert
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

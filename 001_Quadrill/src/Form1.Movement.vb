@@ -427,8 +427,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function SuitableReplacement(ByVal X As Integer, ByVal Y As Integer) As String
-        Dim S As String = "0" 'Decide what to replace dissappearing objects with.  Do not check for multipart swap
-        Return S
+        Return "0" 'Decide what to replace disappearing objects with.  Do not check for multipart swap
     End Function
 
 

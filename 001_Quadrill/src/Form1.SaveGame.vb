@@ -1,7 +1,4 @@
 Imports System.IO
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

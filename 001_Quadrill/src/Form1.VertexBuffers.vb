@@ -1,4 +1,3 @@
-Imports System.Drawing.Imaging
 Imports System.Math
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D

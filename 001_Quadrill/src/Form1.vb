@@ -3,7 +3,6 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.AudioVideoPlayback
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
