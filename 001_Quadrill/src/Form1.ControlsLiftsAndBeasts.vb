@@ -11,65 +11,65 @@ Partial Public Class Form1
     ''' throws, as does an unknown name.
     ''' </summary>
     Private Sub LoadControls()
-        Dim RR As IO.StringReader
-        Dim Xx As String
+        Dim Reader As IO.StringReader
+        Dim KeyName As String
 
         ' The file is read whole and closed at once, so a failed parse below leaves it free.
-        RR = New System.IO.StringReader(System.IO.File.ReadAllText(Application.StartupPath & "\ctrls.txt"))
-        Xx = RR.ReadLine
+        Reader = New System.IO.StringReader(System.IO.File.ReadAllText(Application.StartupPath & "\ctrls.txt"))
+        KeyName = Reader.ReadLine
 
-        UpKey = System.Enum.Parse(GetType(Keys), Xx)
+        UpKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        DownKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        DownKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        LeftKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        LeftKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        RightKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        RightKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        InteractKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        InteractKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        ClearKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        ClearKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        WalkKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        WalkKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        RetryKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        RetryKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        DisplayKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        DisplayKey = System.Enum.Parse(GetType(Keys), KeyName)
 
-        Xx = RR.ReadLine
-        CameraKey = System.Enum.Parse(GetType(Keys), Xx)
+        KeyName = Reader.ReadLine
+        CameraKey = System.Enum.Parse(GetType(Keys), KeyName)
 
 
-        RR.Close()
+        Reader.Close()
 
     End Sub
 
     Private Sub SaveControls()
-        Dim RR As IO.StreamWriter
+        Dim Writer As IO.StreamWriter
 
         ' The file is overwritten, not appended to. Keys.ToString writes names, or comma lists for
         ' combined keys, and Enum.Parse reads those back.
-        RR = New System.IO.StreamWriter(Application.StartupPath & "\ctrls.txt")
-        RR.WriteLine(UpKey.ToString)
-        RR.WriteLine(DownKey.ToString)
-        RR.WriteLine(LeftKey.ToString)
-        RR.WriteLine(RightKey.ToString)
-        RR.WriteLine(InteractKey.ToString)
-        RR.WriteLine(ClearKey.ToString)
-        RR.WriteLine(WalkKey.ToString)
-        RR.WriteLine(RetryKey.ToString)
-        RR.WriteLine(DisplayKey.ToString)
-        RR.WriteLine(CameraKey.ToString)
+        Writer = New System.IO.StreamWriter(Application.StartupPath & "\ctrls.txt")
+        Writer.WriteLine(UpKey.ToString)
+        Writer.WriteLine(DownKey.ToString)
+        Writer.WriteLine(LeftKey.ToString)
+        Writer.WriteLine(RightKey.ToString)
+        Writer.WriteLine(InteractKey.ToString)
+        Writer.WriteLine(ClearKey.ToString)
+        Writer.WriteLine(WalkKey.ToString)
+        Writer.WriteLine(RetryKey.ToString)
+        Writer.WriteLine(DisplayKey.ToString)
+        Writer.WriteLine(CameraKey.ToString)
 
-        RR.Close()
+        Writer.Close()
 
     End Sub
 

@@ -59,7 +59,7 @@ Partial Public Class Form1
                 D9.RenderState.FogEnable = True
 
                 'init classes
-                Bbx = New Sonic3
+                Music = New Sonic3
                 'init variables
                 Wlppr.Ambient = Color.Black
                 ' Wlppr reflects no ambient light and shows only what the lights give it, while

@@ -19,9 +19,9 @@ Partial Public Class Form1
                 If Cursorloc = 0 Then
                     Dispmode = DispModes.Regular
                     Tick = 0
-                    ' PlayMusic runs only when Bbx.Mfn names a different file, so a matching track
+                    ' PlayMusic runs only when Music.Mfn names a different file, so a matching track
                     ' is not started again.
-                    If Bbx.Mfn <> Application.StartupPath & "\adventure.mid" Then Bbx.PlayMusic(Application.StartupPath & "\adventure.mid")
+                    If Music.Mfn <> Application.StartupPath & "\adventure.mid" Then Music.PlayMusic(Application.StartupPath & "\adventure.mid")
                 ElseIf Cursorloc = 2 Then
                     Dispmode = DispModes.ControlSetup
                     ControlCursorloc = 0

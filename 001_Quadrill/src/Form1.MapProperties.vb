@@ -40,7 +40,7 @@ Partial Public Class Form1
                 Ts = 0
                 ' Each music check compares against the current file, so walking between maps of
                 ' one region does not restart the tune.
-                If Not Bbx.Mfn = Application.StartupPath & "\adventure.mid" Then Bbx.PlayMusic(Application.StartupPath & "\adventure.mid")
+                If Not Music.Mfn = Application.StartupPath & "\adventure.mid" Then Music.PlayMusic(Application.StartupPath & "\adventure.mid")
             Case 9 To 21 ' Alvadoro/Caveis Mtns\ALVAcave
                 AreaName = "Alvadoro City"
                 Ts = 0
@@ -54,7 +54,7 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\alva.mid" Then Bbx.PlayMusic(Application.StartupPath & "\alva.mid")
+                If Not Music.Mfn = Application.StartupPath & "\alva.mid" Then Music.PlayMusic(Application.StartupPath & "\alva.mid")
             Case 22 To 27
                 AreaName = "Cereal Forest"
                 Ts = 9
@@ -68,16 +68,16 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\crforest.mid" Then Bbx.PlayMusic(Application.StartupPath & "\crforest.mid")
+                If Not Music.Mfn = Application.StartupPath & "\crforest.mid" Then Music.PlayMusic(Application.StartupPath & "\crforest.mid")
 
             Case 28 To 37 'Jungilitis \jun2cave rock;jungle
                 AreaName = "Jungilitis, Large Tropical Jungle"
                 Ts = 9
-                If Not Bbx.Mfn = Application.StartupPath & "\jungilis2.mid" Then Bbx.PlayMusic(Application.StartupPath & "\jungilis2.mid")
+                If Not Music.Mfn = Application.StartupPath & "\jungilis2.mid" Then Music.PlayMusic(Application.StartupPath & "\jungilis2.mid")
             Case 38 To 39 'the Impasse \waste
                 AreaName = "The Impasse"
                 Ts = 8
-                If Not Bbx.Mfn = Application.StartupPath & "\sornate.mid" Then Bbx.PlayMusic(Application.StartupPath & "\sornate.mid")
+                If Not Music.Mfn = Application.StartupPath & "\sornate.mid" Then Music.PlayMusic(Application.StartupPath & "\sornate.mid")
             Case 40 To 54 'Bucksla Port and Prison Dock \sea
                 AreaName = "Backsla Port and Mauasom Prison-Maze"
                 Ts = 4
@@ -90,30 +90,30 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\seasine.mid" Then Bbx.PlayMusic(Application.StartupPath & "\seasine.mid")
+                If Not Music.Mfn = Application.StartupPath & "\seasine.mid" Then Music.PlayMusic(Application.StartupPath & "\seasine.mid")
 
             Case 55 To 66 'EntaeWorld2.jpg Town \toomachrooms
                 AreaName = "Entae City"
                 Ts = 10
-                If Not Bbx.Mfn = Application.StartupPath & "\mocava.mid" Then Bbx.PlayMusic(Application.StartupPath & "\mocava.mid")
+                If Not Music.Mfn = Application.StartupPath & "\mocava.mid" Then Music.PlayMusic(Application.StartupPath & "\mocava.mid")
             ' Map 79 shares Ts 11 with 67 to 75, while 76 to 78 use Ts 5. Name and music match, so
             ' crossing between them keeps the tune playing.
             Case 67 To 75, 79 'armilage
                 AreaName = "Sauraqia and Tunnel of the Plague"
                 Ts = 11
-                If Not Bbx.Mfn = Application.StartupPath & "\4sight.mid" Then Bbx.PlayMusic(Application.StartupPath & "\4sight.mid")
+                If Not Music.Mfn = Application.StartupPath & "\4sight.mid" Then Music.PlayMusic(Application.StartupPath & "\4sight.mid")
             Case 76 To 78 'Sauraqia Forest, \armilage
                 AreaName = "Sauraqia and Tunnel of the Plague"
                 Ts = 5
-                If Not Bbx.Mfn = Application.StartupPath & "\4sight.mid" Then Bbx.PlayMusic(Application.StartupPath & "\4sight.mid")
+                If Not Music.Mfn = Application.StartupPath & "\4sight.mid" Then Music.PlayMusic(Application.StartupPath & "\4sight.mid")
             Case 80 To 95 'Wai Change Town \Double
                 AreaName = "Wai Change City"
                 Ts = 0
-                If Not Bbx.Mfn = Application.StartupPath & "\double.mid" Then Bbx.PlayMusic(Application.StartupPath & "\double.mid")
+                If Not Music.Mfn = Application.StartupPath & "\double.mid" Then Music.PlayMusic(Application.StartupPath & "\double.mid")
             Case 96 To 101 'Shirle Eye Mtn Cataract \flash;cave-int; 256, 264-266, 270
                 AreaName = "Shirle Eye Mountain Cataract"
                 Ts = 10
-                If Not Bbx.Mfn = Application.StartupPath & "\hasseen.mid" Then Bbx.PlayMusic(Application.StartupPath & "\hasseen.mid")
+                If Not Music.Mfn = Application.StartupPath & "\hasseen.mid" Then Music.PlayMusic(Application.StartupPath & "\hasseen.mid")
             Case 102 To 127 'Wont city \hasseen-towns; 112
                 AreaName = "Wontikhau City"
                 Ts = 4
@@ -133,11 +133,11 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\lake.mid" Then Bbx.PlayMusic(Application.StartupPath & "\lake.mid")
+                If Not Music.Mfn = Application.StartupPath & "\lake.mid" Then Music.PlayMusic(Application.StartupPath & "\lake.mid")
             Case 128 To 134 'Repulz For \rocktunnel; 138-141
                 AreaName = "Repulz Forest"
                 Ts = 9
-                If Not Bbx.Mfn = Application.StartupPath & "\galile.mid" Then Bbx.PlayMusic(Application.StartupPath & "\galile.mid")
+                If Not Music.Mfn = Application.StartupPath & "\galile.mid" Then Music.PlayMusic(Application.StartupPath & "\galile.mid")
             Case 135 To 149 'Protysc City
                 AreaName = "City of Protycsureil"
                 Ts = 11
@@ -153,15 +153,15 @@ Partial Public Class Form1
                     HasDepth = False
                     WindsEnabled = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\icebeach.mid" Then Bbx.PlayMusic(Application.StartupPath & "\icebeach.mid")
+                If Not Music.Mfn = Application.StartupPath & "\icebeach.mid" Then Music.PlayMusic(Application.StartupPath & "\icebeach.mid")
             Case 150 To 162 'Tallisilla Mnts in\sand; 152-155 paths
                 AreaName = "Town of Idealwhile and the Pethrifield"
                 Ts = 1
-                If Not Bbx.Mfn = Application.StartupPath & "\sand.mid" Then Bbx.PlayMusic(Application.StartupPath & "\sand.mid")
+                If Not Music.Mfn = Application.StartupPath & "\sand.mid" Then Music.PlayMusic(Application.StartupPath & "\sand.mid")
             Case 163 To 169 'The Pethrified Town, sand, pits in the mtns specifics.
                 AreaName = "Town of Idealwhile and the Pethrifield"
                 Ts = 5
-                If Not Bbx.Mfn = Application.StartupPath & "\sand.mid" Then Bbx.PlayMusic(Application.StartupPath & "\sand.mid")
+                If Not Music.Mfn = Application.StartupPath & "\sand.mid" Then Music.PlayMusic(Application.StartupPath & "\sand.mid")
             Case 170 To 183 'Victarialo Mnts \sand;cluttered
                 AreaName = "Victarialo Mountain"
                 Ts = 0
@@ -182,7 +182,7 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\action2.mid" Then Bbx.PlayMusic(Application.StartupPath & "\action2.mid")
+                If Not Music.Mfn = Application.StartupPath & "\action2.mid" Then Music.PlayMusic(Application.StartupPath & "\action2.mid")
             Case 184 To 185 'sewers \sewer;cave;cave-rocks,waste.bmp 271-281 possibly also 185
                 AreaName = "Incog Valley"
                 ' Wind is on for both 184 and 185.
@@ -197,7 +197,7 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\ecave.mid" Then Bbx.PlayMusic(Application.StartupPath & "\ecave.mid")
+                If Not Music.Mfn = Application.StartupPath & "\ecave.mid" Then Music.PlayMusic(Application.StartupPath & "\ecave.mid")
             Case 186 To 190 'Incog Ravine \cave
                 AreaName = "Incog Ravine"
                 ' Explicitly cleared so wind and depth from Incog Valley do not carry into the
@@ -205,19 +205,19 @@ Partial Public Class Form1
                 WindsEnabled = False
                 HasDepth = False
                 Ts = 5
-                If Not Bbx.Mfn = Application.StartupPath & "\ecave.mid" Then Bbx.PlayMusic(Application.StartupPath & "\ecave.mid")
+                If Not Music.Mfn = Application.StartupPath & "\ecave.mid" Then Music.PlayMusic(Application.StartupPath & "\ecave.mid")
             Case 191 To 194 'AufreuderJungle \jungle;stump1;219
                 AreaName = "Aufreuder Jungle"
                 Ts = 9
-                If Not Bbx.Mfn = Application.StartupPath & "\naught.mid" Then Bbx.PlayMusic(Application.StartupPath & "\naught.mid")
+                If Not Music.Mfn = Application.StartupPath & "\naught.mid" Then Music.PlayMusic(Application.StartupPath & "\naught.mid")
             Case 195 To 197 'Aufreuder 'Z' to Naught Island
                 AreaName = "Aufreuder Beach"
                 Ts = 1
-                If Not Bbx.Mfn = Application.StartupPath & "\naught.mid" Then Bbx.PlayMusic(Application.StartupPath & "\naught.mid")
+                If Not Music.Mfn = Application.StartupPath & "\naught.mid" Then Music.PlayMusic(Application.StartupPath & "\naught.mid")
             Case 198 To 210 'Basicilia Mining, \cave; 201; 205 -ice; 212-217 refinery;ice
                 AreaName = "Basicilia Mining Town"
                 Ts = 7
-                If Not Bbx.Mfn = Application.StartupPath & "\blizz.mid" Then Bbx.PlayMusic(Application.StartupPath & "\blizz.mid")
+                If Not Music.Mfn = Application.StartupPath & "\blizz.mid" Then Music.PlayMusic(Application.StartupPath & "\blizz.mid")
             Case 211 To 226 'Cryolith ARC: 211, 219, 22-23, 26-27, 30-31, 
                 AreaName = "Cryolith Canyon"
                 Ts = 7
@@ -233,7 +233,7 @@ Partial Public Class Form1
                     HasDepth = False
                     WindsEnabled = True
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\japja.mid" Then Bbx.PlayMusic(Application.StartupPath & "\japja.mid")
+                If Not Music.Mfn = Application.StartupPath & "\japja.mid" Then Music.PlayMusic(Application.StartupPath & "\japja.mid")
             Case 227 To 252 'Gato City: 228-9, 235-8, 247-50
                 AreaName = "Concluzion Tunnel"
                 Ts = 12
@@ -248,13 +248,13 @@ Partial Public Class Form1
                 Else
                     HasDepth = False
                 End If
-                If Not Bbx.Mfn = Application.StartupPath & "\jbattle.mid" Then Bbx.PlayMusic(Application.StartupPath & "\jbattle.mid")
+                If Not Music.Mfn = Application.StartupPath & "\jbattle.mid" Then Music.PlayMusic(Application.StartupPath & "\jbattle.mid")
             Case 253 To 255 'New Jeff City \adventure.mid
                 AreaName = "New Jeff City"
                 Ts = 0
                 WindsEnabled = False
                 HasDepth = False
-                If Not Bbx.Mfn = Application.StartupPath & "\adventure.mid" Then Bbx.PlayMusic(Application.StartupPath & "\adventure.mid")
+                If Not Music.Mfn = Application.StartupPath & "\adventure.mid" Then Music.PlayMusic(Application.StartupPath & "\adventure.mid")
         End Select
         If OldDownVxB IsNot Nothing AndAlso OldDownVxB IsNot DownVxB Then OldDownVxB.Dispose()
 

@@ -201,7 +201,7 @@ Partial Public Class Form1
     '6 Bits for Gifs
     '2 Bits for Block Animations. 1 Bit for Group A. 1 Bit for Group B. 
     '4 Bits for Sprite Animations. 2 Bits Facing 2 Bits Turning.
-    Dim Bbx As Sonic3
+    Dim Music As Sonic3
 
 #End Region
 

@@ -54,7 +54,7 @@ Public Class PlayTests
                 Assert.Equal(New Point(20, 420), g.Self())
                 Assert.Equal(185, g.Get("MapID"))
                 Assert.Equal("-------------------Incog Valley-------------------", g.Text(0))
-                Assert.EndsWith("ecave.mid", CType(g.Get("Bbx"), Sonic3).Mfn)
+                Assert.EndsWith("ecave.mid", CType(g.Get("Music"), Sonic3).Mfn)
                 Assert.True(CBool(g.Get("HasDepth")))
                 Assert.Equal(186, g.Get("DepthMark"))
                 Assert.True(CBool(g.Get("WindsEnabled")))
