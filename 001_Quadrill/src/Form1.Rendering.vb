@@ -4,15 +4,13 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     Private Sub SetupFonts(ByVal vxbf As Direct3D.VertexBuffer, ByVal D9 As Direct3D.Device)
-        Dim a As Array
         Dim X, Y, V, J As Integer
         Dim S, T, R, U As Single
         S = 16
         T = 16
         R = 0.125F
         U = 0.0625F
-        a = vxbf.Lock(0, 0)
-        Dim Vs() As CustomVertex.TransformedColoredTextured = a
+        Dim Vs() As CustomVertex.TransformedColoredTextured = vxbf.Lock(0, LockFlags.None)
         Dim temp As CustomVertex.TransformedColoredTextured
         For J = 0 To CusLines - 1
             ' Each text line owns 330 vertex slots, six per glyph for 55 glyphs (CHARACTERCOUNT),
@@ -95,7 +93,6 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     End Sub
 
     Private Sub SetupTimer(ByVal vxbf As Direct3D.VertexBuffer, ByVal D9 As Direct3D.Device)
-        Dim a As Array
         Dim X, V, J As Integer
         Dim S, T As Single
         Dim Time As String
@@ -107,8 +104,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         S = 16
         T = 16
 
-        a = vxbf.Lock(0, 0)
-        Dim Vs() As CustomVertex.TransformedColoredTextured = a
+        Dim Vs() As CustomVertex.TransformedColoredTextured = vxbf.Lock(0, LockFlags.None)
         Dim temp As CustomVertex.TransformedColoredTextured
         J = 0
         For V = 0 To 7

@@ -8,15 +8,13 @@ Partial Public Class Form1
     Private Sub SetMapVertexBufferData(ByVal vxbf As VertexBuffer, ByVal D9 As Device, ByVal MI As Integer)
         ' Assigning to a PositionNormalTextured array only succeeds if the buffer was created with
         ' that vertex type.
-        Dim VxbfData As Array = vxbf.Lock(0, LockFlags.None)
         Dim VertexBufferPointer As Integer = 0
-        Dim VertexData() As CustomVertex.PositionNormalTextured = VxbfData
+        Dim VertexData() As CustomVertex.PositionNormalTextured = vxbf.Lock(0, LockFlags.None)
 
         Dim Q1, Q2, Q3, Q4 As Single
         Dim ch As Char
-        Dim xp, yp, zh As Single
+        Dim zh As Single
         Dim W, Z As Single
-        Dim T1, T2 As Single
         Dim Transp As Boolean
 
         ' The vertex count never depends on map contents. It is 40×30 cells × 12, plus 39×30 right
@@ -34,10 +32,10 @@ Partial Public Class Form1
 
                 ' Tiles "3" and "5" lift the top corners by 2 and the centre by 1, leaving the
                 ' bottom edge at zh. dTY*4*Ts shifts v by 1/16 (two tile rows) per unit of Ts.
-                VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(X * 20, Y * 20, CSng(If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 2, zh)), -IRThree, -IRThree, IRThree, Q1, 0 + dTY * 4 * Ts + Q4)
-                VertexData(VertexBufferPointer + 1) = New CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, CSng(If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 1, zh)), 0, 0, 1, Q1 + dTX, dTY + dTY * 4 * Ts + Q4)
+                VertexData(VertexBufferPointer) = New CustomVertex.PositionNormalTextured(X * 20, Y * 20, If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 2, zh), -IRThree, -IRThree, IRThree, Q1, 0 + dTY * 4 * Ts + Q4)
+                VertexData(VertexBufferPointer + 1) = New CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 1, zh), 0, 0, 1, Q1 + dTX, dTY + dTY * 4 * Ts + Q4)
                 VertexData(VertexBufferPointer + 2) = New CustomVertex.PositionNormalTextured(X * 20, Y * 20 + 20, zh, -IRThree, IRThree, IRThree, Q1, dTY * 2 + dTY * 4 * Ts + Q4)
-                VertexData(VertexBufferPointer + 3) = New CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, CSng(If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 2, zh)), IRThree, -IRThree, IRThree, Q1 + dTX + dTX, 0 + dTY * 4 * Ts + Q4)
+                VertexData(VertexBufferPointer + 3) = New CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, If(ch = "3"c OrElse ch = "5"c OrElse (Transp AndAlso ch = "4"c), zh + 2, zh), IRThree, -IRThree, IRThree, Q1 + dTX + dTX, 0 + dTY * 4 * Ts + Q4)
                 ' The four top triangles fan around the centre vertex 1 as (0,1,2), (3,1,0),
                 ' (6,1,3) and (2,1,6).
                 VertexData(VertexBufferPointer + 4) = VertexData(VertexBufferPointer + 1)
@@ -144,9 +142,8 @@ Partial Public Class Form1
     End Sub
 
     Private Sub SetSpriteVertexBufferData(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
-        Dim VxbfData As Array = vxbf.Lock(0, LockFlags.None)
         Dim VertexBufferPointer As Integer = 0
-        Dim VertexData() As CustomVertex.PositionNormalTextured = VxbfData
+        Dim VertexData() As CustomVertex.PositionNormalTextured = vxbf.Lock(0, LockFlags.None)
         ' Sprite layout is five lifts at 0–29, the player at 30–35 and five creatures at 36–65.
         ' Four wind quads and nine star quads follow when enabled, giving 66, 90, 120 or 144
         ' vertices. Slots not written in this pass keep earlier contents.
