@@ -409,11 +409,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         Str = New System.IO.StreamReader(FN)
         ' The file needs 17 lines of at least 17 integers separated by single spaces. Extra values
         ' are ignored, and a file with fewer lines throws.
-        For P = 0 To 16
+        For P = 0 To GY
             Dim line As String
             line = Str.ReadLine
             s = line.Split(New Char() {" "c})
-            For T = 0 To 16
+            For T = 0 To GX
                 line = s(T)
                 I = Integer.Parse(line)
                 ' Stored as column T, row P.
