@@ -146,10 +146,10 @@ namespace Thorium
 		private void LoadWorld(string FN)
 		{
 			System.IO.StreamReader Str = new System.IO.StreamReader(FN);
-			for (int P = 0; P <= 16; P++)
+			for (int P = 0; P <= GY; P++)
 			{
 				string[] s = Str.ReadLine().Split(new char[] {' '});
-				for (int T = 0; T <= 16; T++)
+				for (int T = 0; T <= GX; T++)
 				{
 					WorldMapIndex[T, P] = int.Parse(s[T]);
 				}
