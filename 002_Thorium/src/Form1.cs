@@ -18,15 +18,12 @@ namespace Thorium
 			int I, J;
 			int WindCount = 0;
 			MapID = WorldMapIndex[SGV.X, SGV.Y];
-			{
-				// All four wind slots start at -400. Slots not filled by '&' tiles below keep that
-				// value.
-				var withBlock = WindLeft;
-				withBlock[0] = -400;
-				withBlock[1] = -400;
-				withBlock[2] = -400;
-				withBlock[3] = -400;
-			}
+			// All four wind slots start at -400. Slots not filled by '&' tiles below keep that
+			// value.
+			WindLeft[0] = -400;
+			WindLeft[1] = -400;
+			WindLeft[2] = -400;
+			WindLeft[3] = -400;
 			// A lower layer built for an earlier map is released once a new one replaces it.
 			VertexBuffer OldDownVxB = DownVxB;
 			switch (MapID)
@@ -320,9 +317,8 @@ namespace Thorium
 			bool SpaceBridge = false;
 			// The locked array is written directly and must be unlocked before the device draws
 			// from this buffer.
-			Array SomeArray = vxbf.Lock(0, LockFlags.None);
+			var Mesh = (Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured[]) vxbf.Lock(0, LockFlags.None);
 			char Code;
-			var Mesh = (Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured[] ) SomeArray;
 			Y = 0;
 			do
 			{
