@@ -61,7 +61,7 @@ namespace Thorium
 				SetPresentParams(PsPms);
 				D9 = new Device(0, DeviceType.Hardware, this, CreateFlags.SoftwareVertexProcessing, PsPms);
 				PrT = PrimitiveType.TriangleList;
-				MapVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured.Format, Pool.Managed);
+				MapVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, CustomVertex.PositionNormalTextured.Format, Pool.Managed);
 				LoadWorld(Application.StartupPath + "\\files\\globedat.txt");
 				for (int i = 0; i <= MM; i++)
 				{
@@ -75,7 +75,7 @@ namespace Thorium
 				{
 					D9.Clear(ClearFlags.ZBuffer | ClearFlags.Target, Color.SeaGreen, 1, 0);
 					D9.BeginScene();
-					D9.VertexFormat = Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured.Format;
+					D9.VertexFormat = CustomVertex.PositionNormalTextured.Format;
 					if (HasDepth)
 					{
 						D9.SetStreamSource(0, DownVxB, 0);
@@ -125,7 +125,7 @@ namespace Thorium
 		/// <summary>
 		/// Gives the three vertices of each triangle of a triangle list the same unit normal.
 		/// </summary>
-		private void NormalizeTriangles(ref Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured[] vs, PrimitiveType PrT)
+		private void NormalizeTriangles(ref CustomVertex.PositionNormalTextured[] vs, PrimitiveType PrT)
 		{
 			if (PrT == PrimitiveType.TriangleList)
 			{

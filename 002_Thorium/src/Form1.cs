@@ -1,9 +1,7 @@
-using System.ComponentModel;
 using System.Windows.Forms;
 using System;
 using Microsoft.DirectX;
 using Microsoft.DirectX.Direct3D;
-using Microsoft.DirectX.AudioVideoPlayback;
 namespace Thorium
 {
 	public partial class Form1 : System.Windows.Forms.Form
@@ -43,7 +41,7 @@ namespace Thorium
 						DepthMark = 21;
 						// The lower layer is a second full terrain mesh built from map DepthMark,
 						// in the same vertex format as the main map.
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -57,7 +55,7 @@ namespace Thorium
 						HasDepth = true;
 						// Map 25 lies over map 24.
 						DepthMark = 24;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -78,7 +76,7 @@ namespace Thorium
 					{
 						HasDepth = true;
 						DepthMark = 47;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -112,7 +110,7 @@ namespace Thorium
 						HasDepth = true;
 						// Maps 124..127 use layers 114..117.
 						DepthMark = MapID - 10;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else if (MapID == 118)
@@ -120,7 +118,7 @@ namespace Thorium
 						HasDepth = true;
 						// Map 118 uses layer 109.
 						DepthMark = 109;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -139,7 +137,7 @@ namespace Thorium
 						HasDepth = true;
 						// Maps 148 and 149 use layers 146 and 147.
 						DepthMark = MapID - 2;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -164,7 +162,7 @@ namespace Thorium
 						HasDepth = true;
 						// Maps 174 and 175 use layers 172 and 173.
 						DepthMark = MapID - 2;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else if (MapID == 177 || MapID == 178)
@@ -172,7 +170,7 @@ namespace Thorium
 						HasDepth = true;
 						// Maps 177 and 178 use layers 178 and 179.
 						DepthMark = MapID + 1;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -187,7 +185,7 @@ namespace Thorium
 						HasDepth = true;
 						// Map 185 uses the first Incog Ravine map, 186, as its lower layer.
 						DepthMark = 186;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -220,7 +218,7 @@ namespace Thorium
 						WindsEnabled = true;
 						// Maps 219..226 use layers 211..218, the first eight Cryolith maps.
 						DepthMark = MapID - 8;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -238,7 +236,7 @@ namespace Thorium
 						HasDepth = true;
 						// Maps 236..252 use layers 227..243.
 						DepthMark = MapID - 9;
-						DownVxB = new VertexBuffer(typeof(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
+						DownVxB = new VertexBuffer(typeof(CustomVertex.PositionNormalTextured), NUMVERTICESFORMAP, D9, Usage.WriteOnly, VertexFormats.Position | VertexFormats.Normal | VertexFormats.Texture1, Pool.Managed);
 						SetMapVertexBufferData(DownVxB, D9, DepthMark);
 					}
 					else
@@ -317,7 +315,7 @@ namespace Thorium
 			bool SpaceBridge = false;
 			// The locked array is written directly and must be unlocked before the device draws
 			// from this buffer.
-			var Mesh = (Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured[]) vxbf.Lock(0, LockFlags.None);
+			var Mesh = (CustomVertex.PositionNormalTextured[]) vxbf.Lock(0, LockFlags.None);
 			char Code;
 			Y = 0;
 			do
@@ -333,54 +331,54 @@ namespace Thorium
 					UVX = (System.Convert.ToInt32(Code) % 64) * (dTX * 2); //Tv and Tu of texture
 					NSC = (System.Convert.ToInt32(Code) / 64) * (dTY * 2);
 					HX = MapHeight(X, Y);
-					if (Code == '3' | Code == '5') // dirt/sand
+					if (Code == '3' || Code == '5') // dirt/sand
 					{
 						// Dirt/sand raises the top-left corner by 2 and the centre by 1. The two
 						// bottom corners stay at HX, so the tile tilts toward +Y.
-						Mesh[StructCounter] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20, (float) Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
 					}
-					else if (SpaceBridge & Code == '4')
+					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20, (float) Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
 					}
 					else
 					{
 						// The vertex V offset 0.0625 * Ts selects the texture set's band. Ts = 4
 						// starts at 0.25.
-						Mesh[StructCounter] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20, (float) Y * 20, HX, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
 					}
-					if (Code == '3' | Code == '5') // dirt/sand
+					if (Code == '3' || Code == '5') // dirt/sand
 					{
-						Mesh[StructCounter + 1] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 10, (float) Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
 					}
-					else if (SpaceBridge & Code == '4')
+					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter + 1] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 10, (float) Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
 					}
 					else
 					{
-						Mesh[StructCounter + 1] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 10, (float) Y * 20 + 10, HX, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
 					}
 					// Vertex 2 is the bottom-left corner and vertex 6 the bottom-right corner.
 					// Neither is ever raised, so bottom-edge walls always start from HX.
-					Mesh[StructCounter + 2] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20, (float) Y * 20 + 20, HX, - IRThree, IRThree, IRThree, UVX, (0.03125f) + 0.0625f * Ts + NSC);
-					if (Code == '3' | Code == '5') // dirt/sand
+					Mesh[StructCounter + 2] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20 + 20, HX, - IRThree, IRThree, IRThree, UVX, (0.03125f) + 0.0625f * Ts + NSC);
+					if (Code == '3' || Code == '5') // dirt/sand
 					{
-						Mesh[StructCounter + 3] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 20, (float) Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
 					}
-					else if (SpaceBridge & Code == '4')
+					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter + 3] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 20, (float) Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
 					}
 					else
 					{
-						Mesh[StructCounter + 3] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 20, (float) Y * 20, HX, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
 					}
 					// The four triangles are (0,1,2), (3,1,0), (6,1,3) and (2,1,6). The copies
 					// reuse the corner and centre vertices so every triangle shares the centre.
 					Mesh[StructCounter + 4] = Mesh[StructCounter + 1];
 					Mesh[StructCounter + 5] = Mesh[StructCounter];
-					Mesh[StructCounter + 6] = new Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured((float) X * 20 + 20, (float) Y * 20+20, HX, IRThree, IRThree, IRThree, UVX + dTX + dTX, (0.03125f) + 0.0625f * Ts + NSC);
+					Mesh[StructCounter + 6] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20+20, HX, IRThree, IRThree, IRThree, UVX + dTX + dTX, (0.03125f) + 0.0625f * Ts + NSC);
 					Mesh[StructCounter + 7] = Mesh[StructCounter + 1];
 					Mesh[StructCounter + 8] = Mesh[StructCounter + 3];
 					Mesh[StructCounter + 9] = Mesh[StructCounter + 2];
@@ -462,7 +460,7 @@ namespace Thorium
 						{
 							Code = Map[X, Y + 1, MI][0];
 							K = MapHeight(X, Y + 1);
-							if (Code == '3' | Code == '5') // dirt/sand
+							if (Code == '3' || Code == '5') // dirt/sand
 							{
 								SavedK = K;
 								// Comparing against the raised height K + 2 means a dirt/sand
@@ -506,7 +504,7 @@ namespace Thorium
 								Mesh[StructCounter + 10] = Mesh[StructCounter + 8];
 								Mesh[StructCounter + 11] = Mesh[StructCounter + 7];
 							}
-							if (Code == '3' | Code == '5') // dirt/sand
+							if (Code == '3' || Code == '5') // dirt/sand
 								K = SavedK;
 							StructCounter = StructCounter + 12;
 						}
@@ -520,7 +518,7 @@ namespace Thorium
 					{
 						Code = Map[X, Y + 1, MI][0];
 						K = MapHeight(X, Y + 1);
-						if (Code == '3' | Code == '5') // dirt/sand
+						if (Code == '3' || Code == '5') // dirt/sand
 							K = K + 2;
 						if (K < HX)
 						{
