@@ -7,7 +7,7 @@ Partial Public Class Form1
     'Inventory
 
     Private Sub Movement()
-        Dim MvSCW As Boolean
+        Dim ForcedMovement As Boolean
         Dim Occupant(3) As Char
         Dim Oldpos As Point
         MvmtIdx = 0
@@ -78,7 +78,7 @@ Partial Public Class Form1
                     End If
                 Next i
                 KeyPressHandling(Lc > 1, Uc > 1, Rc > 1, Dc > 1, False)
-                MvSCW = True
+                ForcedMovement = True
             End If
             ' WindLeft needs four entries. A wind column is 20 px wide and the body is 16 px, so
             ' with WindLeft(i) = 100 the player is pushed down for X from 85 to 119.
@@ -87,7 +87,7 @@ Partial Public Class Form1
                 Do While i <= WINDSMAX
                     If Self.X + 16 > WindLeft(i) AndAlso Self.X < WindLeft(i) + 20 Then
                         KeyPressHandling(False, False, False, True, False)
-                        MvSCW = True : Exit Do  'WINDS: Force: Down
+                        ForcedMovement = True : Exit Do  'WINDS: Force: Down
                     Else
                         i += 1
                     End If
@@ -97,7 +97,7 @@ Partial Public Class Form1
         ' Unlike the floor effects below, one corner on a turn tile is enough. Z beats z, and z
         ' beats Y.
         If Occupant(0) = "Z" OrElse Occupant(1) = "Z" OrElse Occupant(2) = "Z" OrElse Occupant(3) = "Z" Then 'Check greater priority modifiers first
-            KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False) : TurnCooldown = 0 : MvSCW = True  'TCW:  Lock: Look Ahead
+            KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False) : TurnCooldown = 0 : ForcedMovement = True  'TCW:  Lock: Look Ahead
         ElseIf Occupant(0) = "z" OrElse Occupant(1) = "z" OrElse Occupant(2) = "z" OrElse Occupant(3) = "z" Then
             ' A z tile turns the player right once, then locks movement straight ahead for the
             ' next four checks before it can turn again.
@@ -106,9 +106,9 @@ Partial Public Class Form1
             Else
                 KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False) : TurnCooldown -= 1 ': TCCW: Lock: Look Ahead
             End If
-            MvSCW = True
+            ForcedMovement = True
         ElseIf Occupant(0) = "Y" OrElse Occupant(1) = "Y" OrElse Occupant(2) = "Y" OrElse Occupant(3) = "Y" Then
-            KeyPressHandling(SDir = 2, SDir = 3, SDir = 0, SDir = 1, False) : TurnCooldown = 0 : MvSCW = True  'SCW:  Lock: Look Down
+            KeyPressHandling(SDir = 2, SDir = 3, SDir = 0, SDir = 1, False) : TurnCooldown = 0 : ForcedMovement = True  'SCW:  Lock: Look Down
         Else
             TurnCooldown = 0
         End If
@@ -117,7 +117,7 @@ Partial Public Class Form1
             MvmtIdx = MM
         End If                       'Must apply liftweight so it can fall in a crevice
         '# The empty tile ("") cases also efficiently covers when a tile passed the other hex movement modifiers intact
-        If GoUp OrElse GoLeft OrElse GoRight OrElse GoDown OrElse MvSCW Then
+        If GoUp OrElse GoLeft OrElse GoRight OrElse GoDown OrElse ForcedMovement Then
             ' The corners are re-read after the move so the tile checks below see where the player
             ' now stands.
             Occupant(0) = Map(Self.X \ 20, Self.Y \ 20, MapID)(0)
