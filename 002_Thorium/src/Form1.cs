@@ -304,7 +304,7 @@ namespace Thorium
 			int Y; //Y grid coordinate
 			int StructCounter = 0;
 			float HX = 0;
-			float NSC;
+			float UVY;
 			float UVX;
 			float K;
 			float L;
@@ -329,56 +329,56 @@ namespace Thorium
 					// and value / 64 the row. For '3' (value 51) that is column 51, row 0, so UVX
 					// = 51 * 2 * dTX.
 					UVX = (System.Convert.ToInt32(Code) % 64) * (dTX * 2); //Tv and Tu of texture
-					NSC = (System.Convert.ToInt32(Code) / 64) * (dTY * 2);
+					UVY = (System.Convert.ToInt32(Code) / 64) * (dTY * 2);
 					HX = MapHeight(X, Y);
 					if (Code == '3' || Code == '5') // dirt/sand
 					{
 						// Dirt/sand raises the top-left corner by 2 and the centre by 1. The two
 						// bottom corners stay at HX, so the tile tilts toward +Y.
-						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + UVY);
 					}
 					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX + 2, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + UVY);
 					}
 					else
 					{
 						// The vertex V offset 0.0625 * Ts selects the texture set's band. Ts = 4
 						// starts at 0.25.
-						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20, HX, - IRThree, - IRThree, IRThree, UVX, 0 + 0.0625f * Ts + UVY);
 					}
 					if (Code == '3' || Code == '5') // dirt/sand
 					{
-						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + UVY);
 					}
 					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX + 1, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + UVY);
 					}
 					else
 					{
-						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 1] = new CustomVertex.PositionNormalTextured(X * 20 + 10, Y * 20 + 10, HX, 0, 0, 1, UVX + dTX, dTY + 0.0625f * Ts + UVY);
 					}
 					// Vertex 2 is the bottom-left corner and vertex 6 the bottom-right corner.
 					// Neither is ever raised, so bottom-edge walls always start from HX.
-					Mesh[StructCounter + 2] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20 + 20, HX, - IRThree, IRThree, IRThree, UVX, (0.03125f) + 0.0625f * Ts + NSC);
+					Mesh[StructCounter + 2] = new CustomVertex.PositionNormalTextured(X * 20, Y * 20 + 20, HX, - IRThree, IRThree, IRThree, UVX, (0.03125f) + 0.0625f * Ts + UVY);
 					if (Code == '3' || Code == '5') // dirt/sand
 					{
-						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + UVY);
 					}
 					else if (SpaceBridge && Code == '4')
 					{
-						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX + 2, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + UVY);
 					}
 					else
 					{
-						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + NSC);
+						Mesh[StructCounter + 3] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20, HX, IRThree, - IRThree, IRThree, UVX + dTX + dTX, 0 + 0.0625f * Ts + UVY);
 					}
 					// The four triangles are (0,1,2), (3,1,0), (6,1,3) and (2,1,6). The copies
 					// reuse the corner and centre vertices so every triangle shares the centre.
 					Mesh[StructCounter + 4] = Mesh[StructCounter + 1];
 					Mesh[StructCounter + 5] = Mesh[StructCounter];
-					Mesh[StructCounter + 6] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20+20, HX, IRThree, IRThree, IRThree, UVX + dTX + dTX, (0.03125f) + 0.0625f * Ts + NSC);
+					Mesh[StructCounter + 6] = new CustomVertex.PositionNormalTextured(X * 20 + 20, Y * 20+20, HX, IRThree, IRThree, IRThree, UVX + dTX + dTX, (0.03125f) + 0.0625f * Ts + UVY);
 					Mesh[StructCounter + 7] = Mesh[StructCounter + 1];
 					Mesh[StructCounter + 8] = Mesh[StructCounter + 3];
 					Mesh[StructCounter + 9] = Mesh[StructCounter + 2];
@@ -474,11 +474,11 @@ namespace Thorium
 								Mesh[StructCounter + 7] = Mesh[StructCounter - 6];
 								Mesh[StructCounter + 8] = Mesh[StructCounter - 10];
 								Mesh[StructCounter + 8].Z = K;
-								Mesh[StructCounter + 8].Tv = 0 + 0.0625f * Ts + NSC;
+								Mesh[StructCounter + 8].Tv = 0 + 0.0625f * Ts + UVY;
 								Mesh[StructCounter + 8].Tu = UVX;
 								Mesh[StructCounter + 9] = Mesh[StructCounter - 6];
 								Mesh[StructCounter + 9].Z = K;
-								Mesh[StructCounter + 9].Tv = 0 + 0.0625f * Ts + NSC;
+								Mesh[StructCounter + 9].Tv = 0 + 0.0625f * Ts + UVY;
 								Mesh[StructCounter + 9].Tu = UVX + dTX + dTX;
 								Mesh[StructCounter + 10] = Mesh[StructCounter + 8];
 								Mesh[StructCounter + 11] = Mesh[StructCounter + 7];
@@ -526,11 +526,11 @@ namespace Thorium
 							Mesh[StructCounter + 1] = Mesh[StructCounter - 6];
 							Mesh[StructCounter + 2] = Mesh[StructCounter - 10];
 							Mesh[StructCounter + 2].Z = K;
-							Mesh[StructCounter + 2].Tv = 0 + 0.0625f * Ts + NSC;
+							Mesh[StructCounter + 2].Tv = 0 + 0.0625f * Ts + UVY;
 							Mesh[StructCounter + 2].Tu = UVX;
 							Mesh[StructCounter + 3] = Mesh[StructCounter - 6];
 							Mesh[StructCounter + 3].Z = K;
-							Mesh[StructCounter + 3].Tv = 0 + 0.0625f * Ts + NSC;
+							Mesh[StructCounter + 3].Tv = 0 + 0.0625f * Ts + UVY;
 							Mesh[StructCounter + 3].Tu = UVX + dTX + dTX;
 							Mesh[StructCounter + 4] = Mesh[StructCounter + 2];
 							Mesh[StructCounter + 5] = Mesh[StructCounter + 1];
